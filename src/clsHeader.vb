@@ -1,0 +1,141 @@
+Imports Foundation.clsUtility
+
+''' <summary>
+''' Recipe header holding the work name, the remark and the initial recipe name. They are
+''' written as one comma line under the asterisk heading.
+''' </summary>
+<Serializable> _
+Public Class clsHeader
+    Inherits clsRecipeBase
+    Implements ICloneable
+
+    Public Property WorkName() As String
+        Get
+            ' A section that is not valid reads as an empty string and ignores assignment.
+            Dim strData As String = ""
+            If mbValid = False Then Return strData
+            strData = mudtHeader.strWorkName
+            Return strData
+        End Get
+        Set(ByVal value As String)
+            If mbValid = False Then Exit Property
+            mudtHeader.strWorkName = value
+            mbModified = True
+        End Set
+    End Property
+
+    Public Property WorkRemark() As String
+        Get
+            Dim strData As String = ""
+            If mbValid = False Then Return strData
+            strData = mudtHeader.strWorkRemark
+            Return strData
+        End Get
+        Set(ByVal value As String)
+            If mbValid = False Then Exit Property
+            mudtHeader.strWorkRemark = value
+            mbModified = True
+        End Set
+    End Property
+
+    'ver1.10追加
+    Public Property IniRcpName() As String
+        Get
+            Dim strData As String = ""
+            If mbValid = False Then Return strData
+            strData = mudtHeader.strIniRcpName
+            Return strData
+        End Get
+        Set(ByVal value As String)
+            If mbValid = False Then Exit Property
+            mudtHeader.strIniRcpName = value
+            mbModified = True
+        End Set
+    End Property
+
+    Protected Overrides Sub OnNew()
+        On Error GoTo HandleErr
+        mudtHeader.strWorkName = ""
+        mudtHeader.strWorkRemark = ""
+        mudtHeader.strIniRcpName = ""
+
+        Exit Sub
+
+HandleErr:
+        Const csFUNC_NAME As String = ".OnNew"
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
+                                     "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+
+    End Sub
+
+    Friend Overrides Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo HandleErr
+
+        Dim bRet As Boolean
+        Dim sLines As String()
+
+        ' The base lines come first. Then the heading line is skipped and the data line is
+        ' parsed.
+        bRet = MyBase.ReadFrom(tfp, nVersion)
+
+        '見出し↓
+        tfp.ReadLine()
+
+        ' Fields are separated by commas with no quoting. A comma inside a name or remark
+        ' splits it into extra fields and shifts the later ones.
+        sLines = Split(tfp.ReadLine, ",")
+
+        mudtHeader.strWorkName = sLines(0)
+        mudtHeader.strWorkRemark = sLines(1)
+        ' Version 1010 added the third field. Older files have only two fields, so IniRcpName
+        ' is cleared instead of read.
+        If 1010 <= nVersion Then
+            'ver1.10追加
+            mudtHeader.strIniRcpName = sLines(2)
+        Else
+            mudtHeader.strIniRcpName = ""
+        End If
+
+        Return bRet
+
+HandleErr:
+        ReadFrom = False
+        Const csFUNC_NAME As String = ".ReadFrom"
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
+                                     "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
+
+    Friend Overrides Function WriteTo(ByRef sw As IO.StreamWriter) As Boolean
+        On Error GoTo HandleErr
+
+        Dim bRet As Boolean
+
+        bRet = MyBase.WriteTo(sw)
+
+        sw.WriteLine("*Header****************************************")
+
+        ' The field order must match ReadFrom: name, remark, initial recipe name.
+        sw.WriteLine("{0},{1},{2}", mudtHeader.strWorkName, _
+                                    mudtHeader.strWorkRemark, _
+                                    mudtHeader.strIniRcpName)
+
+        Return bRet
+
+HandleErr:
+        WriteTo = False
+        Const csFUNC_NAME As String = ".WriteTo"
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString _
+                                     & csFUNC_NAME & "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
+
+    'コピー
+    Private Function ICloneable_Clone() As Object Implements ICloneable.Clone
+        Return Clone()
+    End Function
+
+    Public Shadows Function Clone() As clsHeader
+        ' MemberwiseClone makes a shallow copy.
+        Dim obj As clsHeader = CType(Me.MemberwiseClone, clsHeader)
+        Return obj
+    End Function
+End Class
