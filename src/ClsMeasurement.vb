@@ -6,6 +6,25 @@ Partial Public Class clsMeasurement
     Implements ICloneable
 
 #Region "Const/Enum/Structure"
+    Private Const cMaxADChs As Integer = 384
+    Private Const cMaxChs As Integer = 12
+    Private Const cMaxChs32 As Integer = 32
+    Private Const cMaxFeeedingADSets As Integer = 2
+    ' Read length used while the read-length detection is off.
+    Private Const cOptDist As Integer = 10000
+
+    ''' <summary>
+    ''' One feeding channel: amplitude in thousandths, inverse amplitude, pulse phase.
+    ''' </summary>
+    Private Structure typFeedingCh
+        Public bEnable As Boolean
+        Public nAmpl As Integer
+        Public nInvAmpl As Short
+        Public bInvEnable As Boolean
+        Public bPlsEnable As Boolean
+        Public nPlsPhase As Short
+    End Structure
+
     ''' <summary>
     ''' Holds the two lower voltage limits in thousandths.
     ''' </summary>
@@ -897,12 +916,15 @@ EH:
         Return Copy
     End Function
 
-    Public Sub New()
-        ' These arrays are sized here. The measurement structures are sized by their Initialize
-        ' methods, which OnNew calls.
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ' These arrays are sized here. The measurement structures of the 8 controllers are sized
+        ' by their Initialize methods, which OnNew calls.
         mstrSensorName = New String((cMaxChs * cMaxChs32) - 1) {}
         ReDim mnFGCh(cMaxFeeedingADSets - 1, cMaxADChs - 1)
         ReDim mfBias(cMaxADChs - 1)
+        ReDim mudtMeasurementDB(7)
+        OnNew()
     End Sub
 #End Region
 

@@ -212,6 +212,11 @@ Imports System.Drawing
         End Try
     End Function
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     Protected Overrides Sub OnNew()
         On Error GoTo ErrorExit
         '===2010.07.05

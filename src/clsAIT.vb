@@ -21,15 +21,24 @@ Partial Public Class clsAIT
         Friend nLineMargin As Integer
         Friend nRateMargin As Integer
     End Structure
+    Private Const cnLineIntvl As Integer = 25
+    Private Const cnLineMargin As Integer = 10
+    Private Const cnRateMargin As Integer = 5
+    Private mudtEntity As typEntity
 #End Region
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
 #Region "プロパティ"
     '使用しないモードでは、すべてのプロパティから不正な入力値は発生しない→常に正常値を返す
     Public Property Used() As Boolean
         Get
             Used = False
-            Return Used
-
+            If mbValid = False Then Exit Property
+            Used = mudtEntity.bEnable
         End Get
         Set(ByVal Value As Boolean)
             If mbValid = False Then Exit Property

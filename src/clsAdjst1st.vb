@@ -8,6 +8,11 @@ Partial Public Class clsAdjst1st
     Inherits clsRecipeBase
     Implements ICloneable
 
+#Region "変数"
+    Private mnRange As Integer                                  '吸光度平均管理
+    Private malAdjustDB As ArrayList                            '補正データ(CellNo順)
+#End Region
+
 #Region "プロパティ"
     Public Property Range() As Integer                          '吸光度平均管理
         Get
@@ -59,6 +64,10 @@ Partial Public Class clsAdjst1st
 #End Region
 
 #Region "メソッド"
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
     Protected Overrides Sub OnNew()
         On Error GoTo ErrHandler
         'マルチタスク対応
@@ -257,6 +266,9 @@ ErrHandler:
     Partial Public Class clsAdjstDB
         Implements IComparable
         Implements ICloneable
+        Private mnCellNo As Short
+        Private mbUsed As Boolean
+        Private mnRefLineNo As Integer
         Public ReadOnly Property CellNo() As Short
             Get
                 Return mnCellNo

@@ -21,6 +21,14 @@ Partial Public Class clsAdjstLineLoc
     End Enum
 #End Region
 
+#Region "変数"
+    Private Const cDfltEvalPer As Integer = 100     '判定信頼度の初期値
+    Private Const cnCrrLimit As Integer = 0         '補正リミットの初期値
+    Private mudtDB() As typDB                       'ADCh毎の設定(384)
+    Private mbCrrUse As Boolean                     '補正使用
+    Private mnCrrLimit As Integer                   '補正リミット
+#End Region
+
 #Region "プロパティ"
     Default Public Property CompenWay(ByVal nADCh As Integer) As enuCompenWay
         Get
@@ -75,6 +83,11 @@ Partial Public Class clsAdjstLineLoc
 #End Region
 
 #Region "メソッド"
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtDB(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
     Protected Overrides Sub OnNew()
         On Error GoTo ErrHandler
         Dim b As Integer
@@ -94,6 +107,44 @@ Partial Public Class clsAdjstLineLoc
 ErrHandler:
         Call clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".OnNew[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+    Friend Overrides Function ReadFrom(ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo ErrHandler
+        Dim b As Integer
+        Dim i As Integer
+        Dim a As Integer
+        Dim strBuffs() As String
+
+        ReadFrom = MyBase.ReadFrom(tfp, nVersion)
+
+        'ラインメモリメモ
+        tfp.ReadLine()
+        i = 0
+        For b = 0 To 5
+            strBuffs = Split(tfp.ReadLine, ",")
+            For a = 0 To 63
+                mudtDB(i).enmCompenWay = CType(CShort(strBuffs(a + 1)), enuCompenWay)
+                i += 1
+            Next a
+        Next b
+
+        i = 0
+        For b = 0 To 5
+            strBuffs = Split(tfp.ReadLine, ",")
+            For a = 0 To 63
+                mudtDB(i).nEvalPercent = CInt(strBuffs(a + 1))
+                i += 1
+            Next a
+        Next b
+
+        strBuffs = Split(tfp.ReadLine, ",")
+        mbCrrUse = CBool(strBuffs(1))
+        mnCrrLimit = CInt(strBuffs(3))
+
+        Exit Function
+ErrHandler:
+        ReadFrom = False
+        Call clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".ReadFrom[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo ErrHandler
         Dim b As Integer

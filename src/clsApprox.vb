@@ -22,6 +22,8 @@ Public Class clsApprox
         Public enmLineSigWay As enuLineSigWay
         Public nStdLineIntvl As Short
     End Structure
+    Friend Const cnMaxSgmnts_Align As Integer = Environment.clsEnvVars.cnADChsMax
+    Private Const cnSgmntWidth As Integer = 100
 
     ''' <summary>
     ''' WriteTo walks 384 channels (6 rows of 64), so this array must hold at least that many
@@ -34,6 +36,11 @@ Public Class clsApprox
     Private mnNoOfSgmnts As Short
     Private mnSgmntWidth As Integer
     Private mnStartSgmnt As Integer
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
     ''' <summary>
     ''' As with every property here, the getter returns the OnNew default while mbValid is False,
@@ -200,6 +207,47 @@ Public Class clsApprox
 ErrorHandle:
         MyMsgBox(LogPathAtNew, Me.GetType.ToString() & ".OnNew[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+
+    Friend Overrides Function ReadFrom(ByRef tfp As StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo ErrorHandle
+        Dim nSect As Integer
+        Dim nADC As Integer
+        Dim nADCh As Integer
+        Dim buf1() As String
+
+        ' Reads back exactly what WriteTo writes: the header, 6 SigWay rows, 6 Intvl rows and the
+        ' Approximation line. Field 0 of each line is its label.
+        ReadFrom = MyBase.ReadFrom(tfp, nVersion)
+        tfp.ReadLine() ' Section Header
+        nADCh = 0
+        For nADC = 0 To 5
+            buf1 = Split(tfp.ReadLine, ",")
+            For nSect = 0 To 63
+                mudtDB(nADCh).enmLineSigWay = CType(CInt(buf1(nSect + 1)), enuLineSigWay)
+                nADCh = nADCh + 1
+            Next
+        Next
+        nADCh = 0
+        For nADC = 0 To 5
+            buf1 = Split(tfp.ReadLine, ",")
+            For nSect = 0 To 63
+                mudtDB(nADCh).nStdLineIntvl = CShort(buf1(nSect + 1))
+                nADCh = nADCh + 1
+            Next
+        Next
+        buf1 = Split(tfp.ReadLine, ",")
+        mbUsed = CBool(buf1(1))
+        mnCurveDgr = CShort(buf1(2))
+        mnOverrupRate = CShort(buf1(3))
+        mnNoOfSgmnts = CShort(buf1(4))
+        mnSgmntWidth = CInt(buf1(5))
+        mnStartSgmnt = CInt(buf1(6))
+        Exit Function
+
+ErrorHandle:
+        ReadFrom = False
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString() & ".ReadFrom[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
 
     Friend Overrides Function WriteTo(ByRef sw As StreamWriter) As Boolean
         On Error GoTo ErrorHandle

@@ -38,11 +38,18 @@ Public Class clsCalcTh
         End Sub
     End Structure
 
+    Private Const cnMaxSgmnts_Align As Integer = clsApprox.cnMaxSgmnts_Align
+
     ''' <summary>
     ''' Binary serialization skips this field, so a deserialized instance holds Nothing here instead
     ''' of the channel settings.
     ''' </summary>
     <NonSerialized()> Private mudtCalcTh(cnMaxSgmnts_Align - 1) As typCalcThresh
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
     Default Public Property Used(ByVal nADCh As Integer) As Boolean
         Get

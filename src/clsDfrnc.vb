@@ -200,6 +200,12 @@ Public Class clsDfrnc
         End Get
     End Property
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtDfrnc(Environment.clsEnvVars.cnADChsMax - 1)
+        Call OnNew()
+    End Sub
+
     ''' <summary>
     ''' Recipe初期値設定
     ''' </summary>

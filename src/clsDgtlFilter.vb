@@ -222,6 +222,13 @@ Public Class clsDgtlFilter
     End Property
 
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ' ADCh毎にフィルター3段
+        ReDim mudtFilterParam(Environment.clsEnvVars.cnADChsMax - 1, 2)
+        Call OnNew()
+    End Sub
+
     ''' <summary>
     ''' Recipe初期値設定
     ''' </summary>

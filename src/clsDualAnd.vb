@@ -67,6 +67,11 @@ Imports Foundation
 
     Private malAndDB As ArrayList
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     Public ReadOnly Property Count() As Integer
         Get
             Dim nCount As Integer = malAndDB.Count

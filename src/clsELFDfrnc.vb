@@ -51,6 +51,12 @@ Public Class clsELFDfrnc : Inherits clsRecipeBase : Implements ICloneable
         End Set
     End Property
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtDB(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
+
     Protected Overrides Sub OnNew()
         On Error GoTo L0
         For nADCh As Integer = 0 To UBound(mudtDB, 1)
@@ -61,6 +67,33 @@ Public Class clsELFDfrnc : Inherits clsRecipeBase : Implements ICloneable
 L0:
         clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".OnNew[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+    Friend Overrides Function ReadFrom(ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo L0
+        Dim strItem() As String
+
+        ReadFrom = MyBase.ReadFrom(tfp, nVersion)
+
+        tfp.ReadLine() '=ELFDfrnc=
+
+        Dim nWk As Integer = 0
+        ' The 6 lines of 64 spans in the order WriteTo writes them; field 0 is the line label.
+        For nCtr As Integer = 0 To 5
+            strItem = Split(tfp.ReadLine(), ",")
+            For nCtr1 As Integer = 0 To 63 Step 1
+                mudtDB(nWk).nSpan = CShort(strItem(nCtr1 + 1))
+                nWk += 1
+            Next nCtr1
+        Next nCtr
+
+        strItem = Split(tfp.ReadLine(), ",")
+        mbUsed = CBool(strItem(1))
+
+        Exit Function
+L0:
+        ReadFrom = False
+
+        clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".ReadFrom[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo L0
         Dim oRcpLine As StringBuilder = New StringBuilder()

@@ -17,6 +17,11 @@ Imports Foundation
 
     Private mudtDB As typDB
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     Public Property Used() As Boolean
         Get
             Dim bWk As Boolean = False

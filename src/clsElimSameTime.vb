@@ -17,6 +17,13 @@ Imports Foundation
     End Structure
 
     Private mudtDB As typDB
+    Private Const cfRate As Single = 0.5F
+    Private Const cnMaxNoOfDfcts As Integer = 10
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
     Public Property Used() As Boolean
         Get

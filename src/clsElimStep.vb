@@ -9,6 +9,18 @@ Public Class clsElimStep
     Inherits clsRecipeBase
     Implements ICloneable
 
+    Private Structure typDB
+        Friend bUsed As Boolean
+        Friend fThresh As Single
+        Friend nRange As Integer
+    End Structure
+    Private mudtDB As typDB
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     '状態
     Public Property Used() As Boolean
         Get

@@ -8,6 +8,17 @@ Public Class clsFalseRmvByLH
     Inherits clsRecipeBase
     Implements ICloneable
 
+    Private Const cfChangeTh As Single = 0.5F
+    Private Const cnWidthLimit As Short = 10
+    Private mbUsed As Boolean
+    Private mfChangeTh As Single
+    Private mnWidthLimit As Short
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     '状態
     Public Property Used() As Boolean
         Get
@@ -72,6 +83,33 @@ HandleErr:
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
                                      "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+
+    Friend Overrides Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo HandleErr
+
+        Dim bRet As Boolean = True
+        Dim sLines As String()
+
+        bRet = MyBase.ReadFrom(tfp, nVersion)
+
+        '見出し↓
+        tfp.ReadLine()
+
+        ' "FalseRmvByLH,used,threshold,width limit", as WriteTo writes it.
+        sLines = Split(tfp.ReadLine, ",")
+
+        mbUsed = CBool(sLines(1))
+        mfChangeTh = CSng(sLines(2))
+        mnWidthLimit = CShort(sLines(3))
+
+        Return bRet
+
+HandleErr:
+        ReadFrom = False
+        Const csFUNC_NAME As String = ".ReadFrom"
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
+                                     "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
 
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo HandleErr

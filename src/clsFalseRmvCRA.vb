@@ -7,6 +7,13 @@ Public Class clsFalseRmvCRA
     Inherits clsRecipeBase
     Implements ICloneable
 
+    Private mbUsed As Boolean
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     '状態
     Public Property Used() As Boolean
         Get
@@ -36,6 +43,31 @@ HandleErr:
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
                                      "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+
+    Friend Overrides Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo HandleErr
+
+        Dim bRet As Boolean = True
+        Dim sLines As String()
+
+        bRet = MyBase.ReadFrom(tfp, nVersion)
+
+        '見出し↓
+        tfp.ReadLine()
+
+        ' "FalseRmvCRA,used", as WriteTo writes it.
+        sLines = Split(tfp.ReadLine, ",")
+
+        mbUsed = CBool(sLines(1))
+
+        Return bRet
+
+HandleErr:
+        ReadFrom = False
+        Const csFUNC_NAME As String = ".ReadFrom"
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
+                                     "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
 
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo HandleErr

@@ -10,7 +10,7 @@ Public Class clsHEF
     Implements ICloneable
 
     'Gaussian計算キャッシュ
-    Private Structure typParam
+    Friend Structure typParam
         Dim fDfrncSpan As Single
         Dim nSP As Integer
         Dim fLenCoef As Single
@@ -126,6 +126,12 @@ skip:
             Return dData
         End Get
     End Property
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtHEF(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
 
     Protected Overrides Sub OnNew()
         On Error GoTo HandleErr
@@ -309,8 +315,10 @@ HandleErr:
     Public Shadows Function Clone() As clsHEF
         Dim obj As clsHEF = CType(Me.MemberwiseClone, clsHEF)
         ' The channel array is copied so that editing the clone's settings leaves the source
-        ' unchanged.
+        ' unchanged, and the kernel parameters so that the clone's Gaussian leaves the source's
+        ' cache valid.
         obj.mudtHEF = CType(Me.mudtHEF.Clone, typHEF())
+        'MUT
         Return obj
     End Function
 End Class

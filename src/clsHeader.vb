@@ -9,6 +9,18 @@ Public Class clsHeader
     Inherits clsRecipeBase
     Implements ICloneable
 
+    <Serializable()> Private Structure typHeader
+        Dim strWorkName As String
+        Dim strWorkRemark As String
+        Dim strIniRcpName As String
+    End Structure
+    Private mudtHeader As typHeader
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     Public Property WorkName() As String
         Get
             ' A section that is not valid reads as an empty string and ignores assignment.
@@ -66,6 +78,14 @@ HandleErr:
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & csFUNC_NAME & _
                                      "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
 
+    End Sub
+
+    ' A new recipe keeps the work name it is given.
+    Public Overrides Sub MakeNewRecipe(ByRef strWorkName As String, ByVal nCells As Short, ByVal nRows As Short, ByVal nSensors As Short, _
+                                       ByVal nLines As Integer, ByVal nCrossLines As Integer, ByVal dPitch As Double, ByVal dCrossPitch As Double)
+        OnNew()
+        mudtHeader.strWorkName = strWorkName
+        MyBase.MakeNewRecipe(strWorkName, nCells, nRows, nSensors, nLines, nCrossLines, dPitch, dCrossPitch)
     End Sub
 
     Friend Overrides Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean

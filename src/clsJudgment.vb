@@ -424,6 +424,17 @@ Public Class clsJudgment
 #End Region
 
     '=========================================================================
+    ' 機能:コンストラクタ
+    '
+    ' 備考:
+    '	mudtJdgDBは宣言で確保済み。全ての判定クラスをOnNewで生成する
+    '=========================================================================
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
+    '=========================================================================
     ' 機能:新たに起動されたときの初期化
     '
     ' 備考:

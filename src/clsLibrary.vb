@@ -15,6 +15,11 @@ Public Class clsCalcThSts
     Implements ICloneable
 
 #Region "Type"
+    Private Const cLineRange As Integer = 10
+    Private Const cMagnification As Single = 1.0
+    ' MinRateOfMinTh in percent.
+    Private Const cMinRateOfMinTh As Single = 30
+
     ''' <summary>
     ''' Initialize sets the defaults for a new recipe. The fallback values returned by the
     ''' getters (5.0, cLineRange, 3.0, cMagnification) must be kept in step with it.
@@ -38,6 +43,11 @@ Public Class clsCalcThSts
 #Region "Member Varibale"
     Private mudtCaclTh As typCaltTh
 #End Region
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
 #Region "Public Method"
     ''' <summary>
@@ -236,7 +246,17 @@ Public Class clsCanNotJdg
     Implements ICloneable
 
 #Region "Member Varibale"
+    <Serializable()> Private Structure typDB
+        Dim bUsed As Boolean
+        Dim nRateOfNG As Short
+    End Structure
+    Private mudtDB As typDB
 #End Region
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
 #Region "Public Method"
     Public Property Used As Boolean
@@ -363,7 +383,19 @@ Public Class clsCmmnDfct
     Implements ICloneable
 
 #Region "Member Varibale"
+    <Serializable()> Private Structure typDB
+        Dim bUsed As Boolean
+        Dim nNoOfDfcts As Short
+        Dim nNoOfPopulation As Short
+        Dim nLineRange As Short
+    End Structure
+    Private mudtDB As typDB
 #End Region
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
 #Region "Public Method"
     Public Property Used As Boolean

@@ -16,6 +16,11 @@ Public Class clsLooseCntct
     Const cWidthTh1 As Integer = 2
     Private mnWidthTh(1) As Integer
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     Public Property Used() As Boolean
         Get
             If mbValid = False Then Return False
@@ -68,6 +73,26 @@ L_Exit:
         clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".OnNew[" & Err.Number & "]" & Err.Description,
                  My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+
+    Friend Overrides Function ReadFrom(ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As Boolean
+        On Error GoTo ExitError
+        Dim Wk() As String
+
+        ReadFrom = MyBase.ReadFrom(tfp, nVersion)
+        tfp.ReadLine()  ' =LooseCntct=
+        ' "LooseCntct,flag,change threshold,width 0,width 1", as WriteTo writes it.
+        Wk = Split(tfp.ReadLine(), ",")
+        mbUsed = CBool(Wk(1))
+        mnChangeTh = CInt(Wk(2))
+        mnWidthTh(0) = CInt(Wk(3))
+        mnWidthTh(1) = CInt(Wk(4))
+
+        Exit Function
+ExitError:
+        ReadFrom = False
+        clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".ReadFrom[" & Err.Number & "]" & Err.Description,
+                 My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
 
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo ExitError

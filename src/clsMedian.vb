@@ -60,6 +60,12 @@ Imports Foundation.clsUtility
         End Set
     End Property
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtNoOfMedian(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
+
     Protected Overrides Sub OnNew()
         On Error GoTo err_
 

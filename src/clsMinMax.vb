@@ -81,6 +81,11 @@ Imports Foundation.clsUtility
         End Set
     End Property
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtMinMax(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
 
     Protected Overrides Sub OnNew()
         On Error GoTo err_

@@ -15,7 +15,7 @@ Imports Foundation.clsUtility
 
 #Region "Type definitions"
 
-    Private Structure typMvAvg
+    Friend Structure typMvAvg
         Dim bUsed As Boolean
         Dim fAvrgSpan As Single
         Dim nNoOfTimes As Int16
@@ -24,6 +24,7 @@ Imports Foundation.clsUtility
 #End Region
 
     Private mudtMvAvg() As typMvAvg
+    Private mfDiv() As Single = {1, 1.5, 2.5}
 
     Default Public Property Used(ByVal nADCh As Integer) As Boolean
         Get
@@ -101,7 +102,7 @@ Imports Foundation.clsUtility
         End Set
     End Property
 
-    Private mudtParam As typHEFParam
+    Private mudtParam As clsHEF.typParam
     Private mdGaussian() As Double
     ''' <summary>
     ''' Caches the last computed array with its three inputs. It is recomputed only when one of them
@@ -127,6 +128,11 @@ Calc:
         End Get
     End Property
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtMvAvg(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
 
     Protected Overrides Sub OnNew()
         On Error GoTo err_

@@ -92,8 +92,9 @@ Public Class clsMvDev
         End Set
     End Property
 
-    Sub New()
-        MyBase.New()
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
     End Sub
 
     Protected Overrides Sub OnNew()

@@ -5,6 +5,11 @@ Imports Foundation
 Partial Public Class clsNGPos : Inherits clsRecipeBase : Implements ICloneable
 
 #Region "Member Class clsNGPosDB"
+    ' Kind of judgment of an entry, stored as an Integer.
+    Public Enum enuKindOfJdg
+        OpenShort
+    End Enum
+
     ''' <summary>
     ''' One inspection entry per sensor slot: sensor number, two-stage spans, thresholds and
     ''' mask lengths, judgement kind, defect type ID, and power and moving-average options. It
@@ -21,9 +26,16 @@ Partial Public Class clsNGPos : Inherits clsRecipeBase : Implements ICloneable
         Private mnPDSTypeID As Integer         ' 欠陥タイプID
 
         ' Power関連パラメータ
-        Private mudtPower As clsPower          ' DBLパワー
+        Private Structure typPower
+            Dim bUsed As Boolean
+            Dim l2nPower As Integer
+            Dim dGain As Double
+            Dim bNoiseLevelCtrl As Boolean
+            Dim fNoiseLevel As Single
+        End Structure
+        Private mudtPower As typPower          ' DBLパワー
         ' 移動平均関連
-        Private mudtMvAvg As clsMvAvg
+        Private mudtMvAvg As clsMvAvg.typMvAvg
 
         Public Property SenNo() As Short    ' センサの絶対位置
             Get
@@ -401,6 +413,7 @@ ErrorHandler:
     Partial Public Class clsPDSType : Implements IComparable, ICloneable
         Private mstrName As String
         Private mnNoOfDetect As Short  ' 1ラインあたりの欠陥数
+        Public ReadOnly ID As Integer  ' 欠陥タイプID
 
         Public Property Name() As String
             Get
@@ -1126,6 +1139,12 @@ ErrorHandler:
             Me.GetType.ToString & ".DelPDSType[" & Err.Number & "]" & Err.Description, _
             My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Function
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mobjNGPosDB(3)    ' MakeNewRecipeで4つ使用
+        OnNew()
+    End Sub
 
     Protected Overrides Sub OnNew()
         ' Gives every slot of mobjNGPosDB a fresh entry whose sensor number is its index. No

@@ -10,6 +10,9 @@ Public Class clsNormalize : Inherits clsRecipeBase : Implements ICloneable
         End Sub
     End Structure
     Dim mudtNormalize() As typNormalize
+    Private Const cStdVlt As Single = 1.0F
+    Private Const cStdVlt2nd As Single = 1.0F
+    Private Shared cTemperatureName() As String = {"1st", "2nd"}
 
     Default Public Property Used(ByVal nADCh As Integer) As Boolean
         Get
@@ -36,6 +39,12 @@ Public Class clsNormalize : Inherits clsRecipeBase : Implements ICloneable
             mudtNormalize(nADCh).fVolt(nThIdx) = Value : mbModified = True
         End Set
     End Property
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtNormalize(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
 
     Protected Overrides Sub OnNew()
         On Error GoTo ErrorHandle

@@ -31,7 +31,14 @@ Partial Public Class clsPattern : Inherits Foundation.clsMyClassBase
         End Function
     End Class
     '== 定数================================================================
+    Friend Const cfDfltTh As Single = 3.402823E+38F  'スレッショルドの未登録を示す最大値(書いて読み戻せる値)
     '== 変数================================================================
+    Dim mnADChNo As Short           '対応するAD-ch#
+    Dim mnCellNo As Short           'パターンのセル#
+    Dim mbitData() As Short         '各ラインのbit情報 (1=Mask, 2=NotATC, 4=NotPower, 8=TMMask)
+    Dim mfUpwardTh()() As Single    '上昇エッジ検出スレッショルド (補正値1～3)(ライン)
+    Dim mfDwnwardTh()() As Single   '下降エッジ検出スレッショルド (補正値1～3)(ライン)
+    Dim mrefWork As clsWork         'ワーク情報の参照
 #Region " ANGLE情報宣言 "
     Public Property ADChNo() As Short   '対応するAD-ch# (極性に関係なく六極に対してそれぞれ与えられるのAD-ch#)
         Get
@@ -543,6 +550,14 @@ ErrExit:
         End If
     End Sub
     '== クラスのコンストラクタとデストラクタ================================
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        'スレッショルドは補正値1～3の3組
+        mfUpwardTh = New Single(2)() {}
+        mfDwnwardTh = New Single(2)() {}
+        OnNew()
+    End Sub
 
 #Region " オーバーライダブル プロシージャ"
 

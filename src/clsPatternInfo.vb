@@ -76,6 +76,12 @@ Imports Environment
 #End Region
 
 #Region "Functions"
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mudtPtnDB(clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
+
     Protected Overrides Sub OnNew()
         On Error GoTo ErrorHandler
 

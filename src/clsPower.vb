@@ -1,8 +1,23 @@
+Imports Foundation
+
 <Serializable()> Partial Public Class clsPower
     Inherits clsRecipeBase
     Implements ICloneable
 
 #Region "Member"
+
+    ''' <summary>
+    ''' チャンネル毎の状態
+    ''' </summary>
+    Private Structure typPower
+        Dim bUsed As Boolean
+        Dim nPower As Integer
+        Dim dGain As Double
+        Dim bNoiseLevelCtrl As Boolean
+        Dim fNoiseLevel As Single
+    End Structure
+
+    Private mudtPower(Environment.clsEnvVars.cnADChsMax - 1) As typPower
 
     ''' <summary>
     ''' 使用状態（スロットＮｏ.）の取得および設定を行う
@@ -91,6 +106,11 @@
 #End Region
 
 #Region "Method"
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        Call OnNew()
+    End Sub
 
     '/************************************************************************/
     '/*新規作成モジュール                                                    */

@@ -8,9 +8,17 @@ Partial Public Class clsPtnMatching
     Inherits clsRecipeBase
     Implements ICloneable
 
+    ' Samples per row of a template's signal in the recipe file.
+    Private Const cItems As Integer = 100
+    ' Defaults of a template's per-channel thresholds and of the false-cancel line interval.
+    Private Const cDefNGThresh As Single = 1.0F
+    Private Const cDefDevThresh As Single = 1.0F
+    Private Const cDefInterval As Single = 1.0F
+
     Public Enum enuApplyTo
         DiffWave = 0
         SensorWave
+        MvAvWave
     End Enum
 
     Public Enum enuJdg
@@ -1133,6 +1141,41 @@ ErrHandler:
 
     End Class
 
+    ''' <summary>
+    ''' S-shaped template wave: the samples become a half-cosine step from the first sample's
+    ''' level to the last sample's level, nIntvl / nSP samples wide (rounded, at most the whole
+    ''' signal) and centred on the signal; the samples before it keep the first level and those
+    ''' after it the last. Returns False, with the samples unchanged, for fewer than 2 samples,
+    ''' a pitch nSP below 1 or a width below 1 sample.
+    ''' </summary>
+    Private NotInheritable Class clsSCurve
+        Public Shared Function CalcCurve(ByVal fSignal() As Single, ByVal nIntvl As Integer, ByVal nSP As Integer) As Boolean
+            Dim nWidth As Integer
+            Dim nStart As Integer
+            Dim nIdx As Integer
+            Dim fFirst As Single, fLast As Single
+
+            CalcCurve = False
+            If fSignal Is Nothing OrElse fSignal.Length < 2 OrElse nSP < 1 Then Exit Function
+            nWidth = CInt(Math.Round(CSng(nIntvl) / CSng(nSP), MidpointRounding.AwayFromZero))
+            If nWidth < 1 Then Exit Function
+            If fSignal.Length < nWidth Then nWidth = fSignal.Length
+            nStart = (fSignal.Length - nWidth) \ 2
+
+            fFirst = fSignal(0)
+            fLast = fSignal(UBound(fSignal))
+            For nIdx = 0 To UBound(fSignal)
+                If nIdx < nStart Then
+                    fSignal(nIdx) = fFirst
+                ElseIf nStart + nWidth <= nIdx Then
+                    fSignal(nIdx) = fLast
+                Else
+                    fSignal(nIdx) = CSng(fFirst + (fLast - fFirst) * (1.0 - Math.Cos(Math.PI * (nIdx - nStart + 1) / (nWidth + 1))) / 2.0)
+                End If
+            Next
+            CalcCurve = True
+        End Function
+    End Class
 
 #Region "Members - Recipe.clsPtnMatching"
 
@@ -1331,6 +1374,11 @@ ErrHandler:
 ErrHandler:
         Call clsUtility.MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".OrOpeExist[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Function
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
     Protected Overrides Sub OnNew()
         On Error GoTo ErrHandler

@@ -13,6 +13,34 @@ Imports Foundation.clsUtility
     Public Event OnReadRecipe(bRead As Boolean)
     Public Event CannotReadRecipe()
 
+    ' 最新のファイルバージョン
+    Private Const conVer As Integer = 1026
+    ' テンプレートの拡張子
+    Private Const cTemplate As String = ".tpl"
+    ' ADデータ長の係数
+    Private Const cdCoef As Double = 1.0
+    Private Const IniFileName As String = "Recipe.ini"
+
+    Private mnVersion As Integer
+    Private mstrCurPath As String
+    Private mstrPrevPath As String
+    ' スキャンタイプ別の表示名(enuSensorType順)
+    Private mstrScanTypeName(4) As String
+
+    Private mobjHeader As clsHeader
+    Private mobjWork As clsWork
+    Private mobjMeasurement As clsMeasurement
+    Private mobjScan As clsScan
+    Private mobjJudgment As clsJudgment
+    Private mobjUserIF As clsUserIF
+    Private mobjCalcThSts As clsCalcThSts
+    Private mobjTplRcp As clsTplRcp
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
 #Region "プロパティ"
 
 #Region "レシピクラス内部プロパティ"
@@ -777,6 +805,49 @@ ErrHnd:
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".WriteToFile[" & CStr(Err.Number) & "]" & Err.Description, My.Application.Info.Title)
 
         Return bRet
+
+    End Function
+
+    ''' <summary>
+    ''' ファイルから読み込みます
+    ''' </summary>
+    ''' <param name="strFile">読み込むファイル名</param>
+    ''' <returns>False:失敗</returns>
+    ''' <remarks>読めないファイルではCannotReadRecipeを、読めばOnReadRecipeを発生します</remarks>
+    Public Function ReadFromFile(ByRef strFile As String) As Boolean
+        On Error GoTo ErrHnd
+
+        Dim bRet As Boolean = False
+        Dim strData As String
+
+        If Not System.IO.File.Exists(strFile) Then
+            RaiseEvent CannotReadRecipe()
+            Return bRet
+        End If
+
+        Using fp As New System.IO.StreamReader(strFile)
+            strData = fp.ReadToEnd()
+        End Using
+
+        ' The version line is read as PeekHeader reads it, then every part in file order.
+        Using tfp As New System.IO.StringReader(strData)
+            mnVersion = CInt(Split(tfp.ReadLine(), ",")(1))
+            bRet = ReadFrom(tfp, mnVersion)
+        End Using
+
+        If bRet Then
+            mstrPrevPath = mstrCurPath
+            mstrCurPath = strFile
+        End If
+        RaiseEvent OnReadRecipe(bRet)
+
+        Return bRet
+
+ErrHnd:
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".ReadFromFile[" & CStr(Err.Number) & "]" & Err.Description, My.Application.Info.Title)
+        RaiseEvent CannotReadRecipe()
+
+        Return False
 
     End Function
 

@@ -6,6 +6,19 @@ Imports Foundation
 <Serializable()> Public MustInherit Class clsRecipeBase
     Inherits clsMyClassBase
 
+    Protected mbValid As Boolean
+    Protected mbModified As Boolean
+    Protected mbNewKensaData As Boolean
+
+    Protected Sub New()
+        MyBase.New()
+    End Sub
+
+    ' Keeps the paths only: each part's own constructor sizes its arrays, then calls OnNew.
+    Protected Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+    End Sub
+
     Public Property Valid() As Boolean
         Get
             Return mbValid

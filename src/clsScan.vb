@@ -13,6 +13,35 @@ Partial Public Class clsScan
     'Scan data
     Private malScan As ArrayList     'Scan 0-14
 
+    'Sensor type of a scan
+    Public Enum enuSensorType
+        OS = 0
+        PDS = 1
+        ELF = 2
+        ELFCalib = 3
+        ELFCntct = 4
+    End Enum
+
+    'Scan direction along the lines
+    Public Enum enuLineDir
+        Ascending
+        Descending
+    End Enum
+
+    'Direction of the axis
+    Public Enum enuDir
+        PlusDir
+    End Enum
+
+    'Row, cells and sensors of one channel
+    Private Structure typChScanDB
+        Dim nRowNo As Short
+        Dim nNoOfCells As Short
+        Dim nCellNo() As Short
+        Dim nNoOfSensors As Short
+        Dim nSensorNo() As Short
+    End Structure
+
 #End Region
 
 #Region "---------- Number of scan ----------"
@@ -126,6 +155,16 @@ Partial Public Class clsScan
 
             'Return value
             Return lRet
+        End Get
+
+    End Property
+
+    'Number of specific type of scan (default member)
+    Default Public ReadOnly Property Item(ByVal enmSenType As enuSensorType) As Short
+
+        Get
+            'Return value
+            Return NoOfScans(enmSenType)
         End Get
 
     End Property
@@ -1242,6 +1281,78 @@ Partial Public Class clsScan
     End Sub
 #End Region
 
+#Region "File reading methods"
+    'Read recipe of scan
+    Friend Overrides Function ReadFrom(ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As Boolean
+        Dim nIdx As Integer
+        Dim lIdx As Integer
+        Dim lIdx2 As Integer
+        Dim objScanDB As clsScanDB
+        Dim strBuffs() As String
+        Dim lNoOfScans As Integer
+        Dim nNoOfChs As Short
+        Dim nCount As Short
+
+        On Error GoTo ErrorHandler
+
+        ReadFrom = MyBase.ReadFrom(tfp, nVersion)
+
+        '*Scan section
+        tfp.ReadLine()
+        malScan.Clear()
+        strBuffs = Split(tfp.ReadLine, ",")
+        lNoOfScans = CInt(strBuffs(1))
+        For lIdx = 0 To lNoOfScans - 1
+            objScanDB = New clsScanDB
+            strBuffs = Split(tfp.ReadLine, ",")
+            objScanDB.SensorType = CType(CInt(strBuffs(1)), enuSensorType)
+            objScanDB.AxisDir = CType(CInt(strBuffs(2)), enuDir)
+            objScanDB.ScanDir = CType(CInt(strBuffs(3)), enuLineDir)
+            objScanDB.Distance = CInt(strBuffs(4))
+            objScanDB.CtrlData = CShort(strBuffs(5))
+            objScanDB.LinkedScanNo = CShort(strBuffs(6))
+            strBuffs = Split(tfp.ReadLine, ",")
+            nNoOfChs = CShort(strBuffs(1))
+            objScanDB.NoOfChs = nNoOfChs
+            For nIdx = 0 To nNoOfChs - 1
+                strBuffs = Split(tfp.ReadLine, ",")
+                objScanDB.RowNo(CShort(nIdx)) = CShort(strBuffs(1))
+
+                strBuffs = Split(tfp.ReadLine, ",")
+                nCount = CShort(strBuffs(1))
+                objScanDB.NoOfCells(CShort(nIdx)) = nCount
+                ' The list line is there only for a count above 0.
+                If nCount > 0 Then
+                    strBuffs = Split(tfp.ReadLine, ",")
+                    For lIdx2 = 0 To nCount - 1
+                        objScanDB.CellNo(CShort(nIdx), CShort(lIdx2)) = CShort(strBuffs(lIdx2))
+                    Next
+                End If
+                strBuffs = Split(tfp.ReadLine, ",")
+                nCount = CShort(strBuffs(1))
+                objScanDB.NoOfSensors(CShort(nIdx)) = nCount
+                If nCount > 0 Then
+                    strBuffs = Split(tfp.ReadLine, ",")
+                    For lIdx2 = 0 To nCount - 1
+                        objScanDB.SensorNo(CShort(nIdx), CShort(lIdx2)) = CShort(strBuffs(lIdx2))
+                    Next
+                End If
+            Next
+            malScan.Add(objScanDB)
+            objScanDB = Nothing
+        Next
+
+        'Return value
+        Exit Function
+
+ErrorHandler:
+        ReadFrom = False
+        Call clsUtility.MyMsgBox(LogPathAtNew, Me.GetType().ToString & ".ReadFrom[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+
+    End Function
+
+#End Region
+
 #Region "File writing methods"
     'Write recipe of scan
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
@@ -2123,6 +2234,12 @@ ErrorHandler:
 #End Region
 
 #Region "Base clas methods"
+    'Constructor
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
     'New instance
     Protected Overrides Sub OnNew()
         On Error GoTo ErrorHandler

@@ -25,6 +25,11 @@ Public Class clsSmartPtn
     End Structure
 #End Region
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
 #Region "Properties [Get & Set]"
     ''' <summary>n番目 ch使用状態</summary>
     Default Public Property Used(ByVal nADCh As Integer) As Boolean

@@ -8,6 +8,8 @@ Public Class clsSpikeFalseRmv
     Implements ICloneable
 
 #Region "Constants & Enumerations & Structures"
+    Private Const cnWidthTh As Integer = 100        'Spike抜けTh[ns] 既定値
+    Private Const cnWidthLevel As Integer = 100     'Spike抜けTh電圧レベル[mV] 既定値
 #End Region
 
 #Region "Variables"
@@ -15,6 +17,11 @@ Public Class clsSpikeFalseRmv
     Private mnWidthTh As Integer        'Spike抜けTh[ns]
     Private mnWidthLevel As Integer     'Spike抜けTh電圧レベル[mV]
 #End Region
+
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
 
 #Region "Properties [Get & Set]"
     ''' <summary>使用・非使用区分</summary>
@@ -94,6 +101,32 @@ Catch_:
                  Me.GetType.ToString & ".OnNew[" & Err.Number & "]" & Err.Description, _
                  My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
+
+    ''' <summary>レシピファイルの読み込み</summary>
+    Friend Overrides Function ReadFrom(ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As Boolean 'Override
+
+        On Error GoTo Catch_
+
+        Dim words() As String
+
+        ReadFrom = MyBase.ReadFrom(tfp, nVersion)
+
+        tfp.ReadLine() '=SpikeFalse=
+
+        'N+1行:SpikeFalse,使用区分,Spike抜けTh[ns],Spike抜けTh電圧レベル[mV]
+        words = Split(tfp.ReadLine, ",")
+        mbUsed = CBool(words(1))
+        mnWidthTh = CInt(words(2))
+        mnWidthLevel = CInt(words(3))
+
+        Exit Function
+
+Catch_:
+        ReadFrom = False
+        MyMsgBox(LogPathAtNew, _
+                 Me.GetType.ToString & ".ReadFrom[" & Err.Number & "]" & Err.Description, _
+                 My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
 
     ''' <summary>レシピファイルの書き込み</summary>
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean 'Override

@@ -43,6 +43,11 @@ Public Class clsSum
 #End Region
 
 #Region "Event & Delegate [Function & Method]"
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        Call OnNew()
+    End Sub
+
     Protected Overrides Sub OnNew()
 
         On Error GoTo Catch_

@@ -15,6 +15,11 @@ Public Class clsTplRcp
     Private menmADChsPerCell As enuADChsPerCell  'Cell を測定する測定機数
 #End Region
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
 #Region "Properties [Get & Set]"
     ''' <summary>Cell を測定する測定機数</summary>
     Public Property ADChsPerCell() As enuADChsPerCell

@@ -43,6 +43,11 @@ Public Class clsUserIF
     Private mudtUI As typUI
 #End Region
 
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        OnNew()
+    End Sub
+
 #Region "Properties [Get & Set]"
     ''' <summary>Input定電圧[V]</summary>
     Default Public Property InputVltRange(ByVal nIdx As Integer) As Integer

@@ -7,7 +7,36 @@ Partial Public Class clsWavelet
     Inherits clsRecipeBase
     Implements ICloneable
 
+    Public Enum enuLevelWay
+        Auto
+    End Enum
+
+    Public Enum enuThType
+        Hard
+        Both
+    End Enum
+
+    Public Enum enuThRescaling
+        mln
+    End Enum
+
+    <Serializable()> Private Structure typWavelet
+        Dim bUsed As Boolean
+        Dim enmLevelWay As enuLevelWay
+        Dim nNoOfLevels As Short
+    End Structure
+
+    Private mudtWavelet(Environment.clsEnvVars.cnADChsMax - 1) As typWavelet
+    Private menmApplyTo As clsPtnMatching.enuApplyTo
+    Private menmThType As enuThType
+    Private menmThRescaling As enuThRescaling
+
 #Region "constructors & destructor"
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        Call OnNew()
+    End Sub
+
     ''' <summary>
     ''' Gives every channel and setting a known default; ReadFrom also calls this so that data
     ''' from older versions ends up with these values.

@@ -57,6 +57,10 @@ Imports Foundation
             ID = nID
             nNoOfPtnBlks = 0
             n1stLineNo = 0
+            ' No blocks yet: one line, at 0.0. The block edits below need the arrays to exist.
+            ReDim udtPtnBlk(-1)
+            CalcXPos()
+            CalcGlbLineNo()
         End Sub
 
         ''' <summary>
@@ -855,6 +859,26 @@ ErrorHandler:
 
     End Class
 
+    Private Structure typCellPos
+        Dim rect As Rectangle
+        Dim nRowIdx As Short
+        Dim nColIdx As Short
+        Dim strName As String
+    End Structure
+
+    Public Delegate Sub OnNoOfLinesChangedEventHandler()
+
+    Public Enum enuKindOfLine
+        DataLine
+    End Enum
+
+    Public Enum enu1stLineDir
+        plusx
+        minusx
+        plusy
+        minusy
+    End Enum
+
     ''' <summary>
     ''' Initialize resets only rows and columns. GlassSize and CellMap are left as they are, so
     ''' CellMap stays Nothing until NoOfCells is set above 0.
@@ -1022,8 +1046,8 @@ ErrorHandler:
             Else
                 nID = 0
             End If
-            ' The new DB has no blocks yet, so it has no line positions or global line numbers
-            ' until its blocks are set.
+            ' The new DB has no blocks yet, so it has one line, at 0.0, until its blocks are
+            ' set.
             Dim clsPtnInfo As New clsPatternInfoDB(nID)
             Dim nPtnInfoDBIdx As Integer
             ' The new ID is larger than all others, so the search yields the end of the list.
@@ -1900,6 +1924,16 @@ ErrorHandler:
         End Get
     End Property
 
+    ''' <summary>
+    ''' The channel table is sized here: WriteTo and ReadFrom walk all 384 channels, also for a
+    ''' work that never ran MakeNewRecipe.
+    ''' </summary>
+    Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
+        MyBase.New(strAppPath, strLogPath)
+        ReDim mnPtnInfoDBID(Environment.clsEnvVars.cnADChsMax - 1)
+        OnNew()
+    End Sub
+
     Protected Overrides Sub OnNew()
         On Error GoTo ErrorHandler
 
@@ -1916,6 +1950,50 @@ ErrorHandler:
         Exit Sub
 ErrorHandler:
         clsUtility.MyMsgBox(LogPathAtNew, Me.GetType().ToString & ".OnNew[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Sub
+
+    ''' <summary>
+    ''' Lays out a new work: nCells cells named "001" on, one examining pattern of nLines lines
+    ''' at dPitch used by every AD channel, and one crossing pattern of nCrossLines lines at
+    ''' dCrossPitch. Whatever an earlier recipe left in the cells and patterns is dropped.
+    ''' </summary>
+    Public Overrides Sub MakeNewRecipe(ByRef strWorkName As String, ByVal nCells As Short, ByVal nRows As Short, ByVal nSensors As Short, ByVal nLines As Integer, ByVal nCrossLines As Integer, ByVal dPitch As Double, ByVal dCrossPitch As Double)
+        On Error GoTo ErrorHandler
+
+        Dim nID As Integer
+        Dim nXLineID As Integer
+        Dim i As Integer
+
+        ' Runs first: NoOfCells takes effect only while mbValid is True.
+        MyBase.MakeNewRecipe(strWorkName, nCells, nRows, nSensors, nLines, nCrossLines, dPitch, dCrossPitch)
+
+        ClearPtnInfoDB()
+        mnNoOfCells = 0
+        mudtMapInfo.CellMap = Nothing
+        NoOfCells = nCells
+
+        ' One block of one pitch: n lines are n - 1 steps.
+        nID = AddPtnInfoDB()
+        With GetDBByIdx(PtnInfoIdxByID(nID))
+            .AddPtnBlk()
+            .PtnPitch(0, 0) = dPitch
+            .NoOfRept(0) = nLines - 1
+        End With
+        nXLineID = AddPtnInfoDB()
+        With GetDBByIdx(PtnInfoIdxByID(nXLineID))
+            .AddPtnBlk()
+            .PtnPitch(0, 0) = dCrossPitch
+            .NoOfRept(0) = nCrossLines - 1
+        End With
+
+        For i = 0 To UBound(mnPtnInfoDBID)
+            mnPtnInfoDBID(i) = CShort(nID)
+        Next
+        mnXLinePtnInfoDBID = CShort(nXLineID)
+
+        Exit Sub
+ErrorHandler:
+        clsUtility.MyMsgBox(LogPathAtNew, Me.GetType().ToString & ".MakeNewRecipe[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Sub
 
     Friend Overrides Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean
