@@ -318,7 +318,7 @@ HandleErr:
         ' unchanged, and the kernel parameters so that the clone's Gaussian leaves the source's
         ' cache valid.
         obj.mudtHEF = CType(Me.mudtHEF.Clone, typHEF())
-        'MUT
+        obj.mudtParam = CType(Me.mudtParam.Clone, typParam())
         Return obj
     End Function
 End Class
