@@ -1,5 +1,6 @@
-' The maker's Environment library: the machine's settings, which the library's caller creates and
-' hands in.
+' This project's own Environment code, under the maker's namespace name: the machine's settings,
+' which the library's caller creates and hands in, written with only the members the recipe
+' classes call.
 Namespace Global.Environment
 
     Public Class clsEnvVars
@@ -10,9 +11,27 @@ Namespace Global.Environment
             OneInstrument = 1
         End Enum
 
+        Private mnNoOfADChs As Integer = cnADChsMax
+        Private mdMPX As Double
+
         ' AD channels this machine has.
-        Public Property NoOfADChs() As Integer = cnADChsMax
+        Public Property NoOfADChs() As Integer
+            Get
+                Return mnNoOfADChs
+            End Get
+            Set(ByVal value As Integer)
+                mnNoOfADChs = value
+            End Set
+        End Property
+
         Public Property MPX() As Double
+            Get
+                Return mdMPX
+            End Get
+            Set(ByVal value As Double)
+                mdMPX = value
+            End Set
+        End Property
     End Class
 
 End Namespace

@@ -1,7 +1,8 @@
 Imports System.Runtime.CompilerServices
 
-' The maker's Foundation library: the base of every recipe class, the message log and the ini
-' file helpers, with the members the recipe classes call.
+' This project's own Foundation code, under the maker's namespace name: the base of every recipe
+' class, the message log and the ini file helpers, written with only the members the recipe
+' classes call.
 Namespace Global.Foundation
 
     <Serializable()> Public MustInherit Class clsMyClassBase
@@ -10,10 +11,6 @@ Namespace Global.Foundation
         Private ReadOnly mstrAppPath As String
         Private ReadOnly mstrLogPathAtNew As String
         Protected mMsg As New clsMyMsgBox
-
-        Protected Sub New()
-            Me.New("", "")
-        End Sub
 
         ' Keeps the two paths; each class's own constructor calls OnNew after sizing its arrays.
         Protected Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
@@ -56,6 +53,14 @@ Namespace Global.Foundation
             OnDispose()
         End Sub
 
+        ' VB's MsgBox as the recipe classes and the classes nested in them call it. There is no
+        ' screen to show a box on: the dated title and message go to standard error, and the
+        ' caller goes on.
+        Protected Shared Function MsgBox(ByVal Prompt As Object, Optional ByVal Buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional ByVal Title As Object = Nothing) As MsgBoxResult
+            Console.Error.WriteLine(String.Format("{0:yyyy/MM/dd HH:mm:ss} {1}: {2}", Now, Title, Prompt))
+            Return MsgBoxResult.Ok
+        End Function
+
         ' The message box as the classes call it unqualified; see clsUtility.MyMsgBox.
         Protected Shared Sub MyMsgBox(ByVal strLogPath As String, ByVal strMsg As String, ByVal strTitle As String, Optional ByVal style As MsgBoxStyle = MsgBoxStyle.OkOnly)
             clsUtility.MyMsgBox(strLogPath, strMsg, strTitle, style)
@@ -88,7 +93,8 @@ Namespace Global.Foundation
             Next
         End Sub
 
-        ' Moving average over nPoints values, in place, nTimes passes; the window shrinks at the ends.
+        ' Moving average, in place, nTimes passes. The window is centred: nPoints \ 2 values on each
+        ' side, so an even nPoints averages nPoints + 1 values. It shrinks at the ends.
         Public Shared Sub IdoHeikinRev2(ByRef f As Single, ByVal nLen As Integer, ByVal nPoints As Short, ByVal nTimes As Integer)
             Dim fSrc(nLen - 1) As Single
             Dim nHalf As Integer = nPoints \ 2

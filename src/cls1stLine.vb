@@ -94,14 +94,14 @@ Imports System.Drawing
             End If
 
             ' The walk starts at the first record of this channel, found by searching with cell 0.
-            ' It stops at the first record whose ADChNo differs and returns -1 there. If no cell
-            ' range holds the position, nCellNo is left unchanged.
+            ' It stops at the first record whose scan or ADChNo differs and returns -1 there. If no
+            ' cell range holds the position, nCellNo is left unchanged.
             For nIdx = nIdx To mal1stLineDB.Count - 1 Step 1
                 Dim o1stLineDB As cls1stLineDB = mal1stLineDB(nIdx) '2009-06-30
 
                 With o1stLineDB
 
-                    If (.ADChNo = nADChNo) Then
+                    If (.ScanNo = nScanNo AndAlso .ADChNo = nADChNo) Then
 
                         Dim dLenByAD As Double = mrefWork.InspLenByAD(nADChNo)
 

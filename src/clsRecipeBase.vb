@@ -10,10 +10,6 @@ Imports Foundation
     Protected mbModified As Boolean
     Protected mbNewKensaData As Boolean
 
-    Protected Sub New()
-        MyBase.New()
-    End Sub
-
     ' Keeps the paths only: each part's own constructor sizes its arrays, then calls OnNew.
     Protected Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
         MyBase.New(strAppPath, strLogPath)

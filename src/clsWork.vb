@@ -832,7 +832,8 @@ ErrorHandler:
         ''' <summary>
         ''' MemberwiseClone shares every array with the original, so each one is copied.
         ''' udtPtnBlk.Clone copies the structures but not the arrays inside them, hence the
-        ''' per-block copies of dPitch and nLineNoInterval.
+        ''' per-block copies of dPitch and nLineNoInterval, where a block has them (a block
+        ''' added by growing NoOfPtnBlks has none).
         ''' </summary>
         Public Function Clone() As clsPatternInfoDB
             ' Shallow copy
@@ -841,8 +842,8 @@ ErrorHandler:
             If Not udtPtnBlk Is Nothing Then
                 cloneObj.udtPtnBlk = DirectCast(udtPtnBlk.Clone(), typPatternBlk())
                 For i As Integer = 0 To UBound(udtPtnBlk)
-                    cloneObj.udtPtnBlk(i).dPitch = DirectCast(udtPtnBlk(i).dPitch.Clone(), Double())
-                    cloneObj.udtPtnBlk(i).nLineNoInterval = DirectCast(udtPtnBlk(i).nLineNoInterval.Clone(), Integer())
+                    If Not udtPtnBlk(i).dPitch Is Nothing Then cloneObj.udtPtnBlk(i).dPitch = DirectCast(udtPtnBlk(i).dPitch.Clone(), Double())
+                    If Not udtPtnBlk(i).nLineNoInterval Is Nothing Then cloneObj.udtPtnBlk(i).nLineNoInterval = DirectCast(udtPtnBlk(i).nLineNoInterval.Clone(), Integer())
                 Next
             End If
 

@@ -1,23 +1,14 @@
 ' Header, user interface ranges, statistical threshold, common-defect and cannot-judge settings.
 Public Class BaseTests
 
-    Private Shared Sub MakeNew(ByVal part As clsRecipeBase)
-        part.MakeNewRecipe("WORK1", 2, 1, 2, 10, 2, 1.0, 1.0)
-    End Sub
-
     <Fact>
     Public Sub UserIFRangesRoundTripAndCloneOwnsItsArrays()
         Dim ui As New clsUserIF(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(ui)
-        For i As Integer = 0 To 1
-            Assert.Equal(If(i = 0, -110, 1600), ui(i))
-            Assert.Equal(If(i = 0, -110, 1600), ui.STDVltRange(i))
-            Assert.Equal(If(i = 0, -110, 1600), ui.PatternVltRange(i))
-        Next
+        TestFiles.MakeNew(ui)
         ui.PatternVltRange(1) = 900
         ui.STDVltRange(0) = -5
         Dim read As New clsUserIF(TestFiles.Dir, TestFiles.LogPath)
-        Assert.True(read.ReadFrom(TestFiles.Reader(TestFiles.Write(Function(sw) ui.WriteTo(sw))), 1026))
+        TestFiles.RoundTrip(ui, read)
         Assert.Equal(900, read.PatternVltRange(1))
         Assert.Equal(-5, read.STDVltRange(0))
 
@@ -29,7 +20,7 @@ Public Class BaseTests
     <Fact>
     Public Sub HeaderKeepsWorkNameAndRoundTrips()
         Dim hdr As New clsHeader(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(hdr)
+        TestFiles.MakeNew(hdr)
         Assert.Equal("WORK1", hdr.WorkName)
         hdr.WorkRemark = "remark"
         hdr.IniRcpName = "INI"
@@ -46,7 +37,7 @@ Public Class BaseTests
     <Fact>
     Public Sub LibrarySettingsRoundTrip()
         Dim sts As New clsCalcThSts(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(sts)
+        TestFiles.MakeNew(sts)
         Assert.Equal(0.3F, sts.MinRateOfMinTh)
         sts.Sigma = 4.5F
         sts.LineRange = 7
@@ -54,27 +45,27 @@ Public Class BaseTests
         sts.Magnification = 1.5F
         sts.MinPercentOfMinTh = 20
         Dim stsRead As New clsCalcThSts(TestFiles.Dir, TestFiles.LogPath)
-        Assert.True(stsRead.ReadFrom(TestFiles.Reader(TestFiles.Write(Function(sw) sts.WriteTo(sw))), 1026))
+        TestFiles.RoundTrip(sts, stsRead)
         Assert.Equal({4.5F, 2.5F, 1.5F, 20.0F, 0.2F}, {stsRead.Sigma, stsRead.MinThresh, stsRead.Magnification, stsRead.MinPercentOfMinTh, stsRead.MinRateOfMinTh})
         Assert.Equal(7, stsRead.LineRange)
 
         Dim cmn As New clsCmmnDfct(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(cmn)
+        TestFiles.MakeNew(cmn)
         cmn.Used = True
         cmn.NoOfDfcts = 4
         cmn.NoOfPopulation = 6
         cmn.LineRange = 2
         Dim cmnRead As New clsCmmnDfct(TestFiles.Dir, TestFiles.LogPath)
-        Assert.True(cmnRead.ReadFrom(TestFiles.Reader(TestFiles.Write(Function(sw) cmn.WriteTo(sw))), 1026))
+        TestFiles.RoundTrip(cmn, cmnRead)
         Assert.True(cmnRead.Used)
         Assert.Equal({4S, 6S, 2S}, {cmnRead.NoOfDfcts, cmnRead.NoOfPopulation, cmnRead.LineRange})
 
         Dim cnj As New clsCanNotJdg(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(cnj)
+        TestFiles.MakeNew(cnj)
         cnj.Used = True
         cnj.RateOfNG = 250
         Dim cnjRead As New clsCanNotJdg(TestFiles.Dir, TestFiles.LogPath)
-        Assert.True(cnjRead.ReadFrom(TestFiles.Reader(TestFiles.Write(Function(sw) cnj.WriteTo(sw))), 1026))
+        TestFiles.RoundTrip(cnj, cnjRead)
         Assert.True(cnjRead.Used)
         Assert.Equal(250S, cnjRead.RateOfNG)
     End Sub

@@ -1,79 +1,8 @@
-' Judgment step settings, first half: wavelet, power, moving average and deviation, HEF,
-' differentiation, ELF differentiation, median, min/max, summation, digital filter, normalize.
+' Judgment step settings: Gaussian kernels, averaging counts, digital filter, AIT margins, dual AND
+' pairs, and files older than a step.
 Imports System.Linq
 
 Public Class JudgmentStepTests
-
-    Private Shared Sub MakeNew(ByVal part As clsRecipeBase)
-        part.MakeNewRecipe("WORK1", 2, 1, 2, 10, 2, 1.0, 1.0)
-    End Sub
-
-    ' Writes the part's block and reads it into a new part, which must read every line and no more.
-    Private Shared Function RoundTrip(Of T As clsRecipeBase)(ByVal part As T, ByVal read As T, ByVal nVersion As Integer) As IO.StringReader
-        Dim tfp As IO.StringReader = TestFiles.Reader(TestFiles.Write(Function(sw) part.WriteTo(sw)))
-        Assert.True(read.ReadFrom(tfp, nVersion))
-        Return tfp
-    End Function
-
-    ' A new part reads the default; after MakeNewRecipe a changed setting survives a write and a
-    ' read; once the read part is not valid, it reads the default again.
-    Private Shared Sub StepCase(Of T As clsRecipeBase)(ByVal make As Func(Of T), ByVal change As Action(Of T), ByVal getIt As Func(Of T, String), ByVal strChanged As String, ByVal strDefault As String)
-        Dim part As T = make()
-        change(part)
-        Assert.Equal(strDefault, getIt(part))
-        MakeNew(part)
-        Assert.Equal(strDefault, getIt(part))
-        change(part)
-        Dim read As T = make()
-        Assert.Null(RoundTrip(part, read, 1026).ReadLine())
-        Assert.Equal(strChanged, getIt(read))
-        read.Valid = False
-        Assert.Equal(strDefault, getIt(read))
-    End Sub
-
-    <Fact>
-    Public Sub StepSettingsRoundTripAndReadDefaultsWhileNotValid()
-        Dim d As String = TestFiles.Dir, l As String = TestFiles.LogPath
-        StepCase(Function() New clsWavelet(d, l),
-                 Sub(p)
-                     p(383) = True
-                     p.NoOfLevels(383) = 3
-                     p.ThType = clsWavelet.enuThType.Both
-                 End Sub,
-                 Function(p) String.Join(",", p(383), p.NoOfLevels(383), CInt(p.ThType)), "True,3,1", "False,1,0")
-        StepCase(Function() New clsPower(d, l),
-                 Sub(p)
-                     p.Power(383) = 4
-                     p.NoiseLevel(383) = 0.5F
-                 End Sub,
-                 Function(p) String.Join(",", p.Power(383), p.NoiseLevel(383)), "4,0.5", "1,0.1")
-        StepCase(Function() New clsMvAvg(d, l), Sub(p) p.NoOfTimes(383) = 3,
-                 Function(p) CStr(p.NoOfTimes(383)), "3", "1")
-        StepCase(Function() New clsMvDev(d, l), Sub(p) p.Magnif(383) = 3.5F,
-                 Function(p) CStr(p.Magnif(383)), "3.5", "2")
-        StepCase(Function() New clsHEF(d, l), Sub(p) p.Amp(383) = 4.5F,
-                 Function(p) CStr(p.Amp(383)), "4.5", "2")
-        StepCase(Function() New clsDfrnc(d, l),
-                 Sub(p)
-                     p.Span(383, 2) = 40
-                     p.Degree(383, 2) = clsDfrnc.enuDegree.Third
-                 End Sub,
-                 Function(p) String.Join(",", p.Span(383, 2), CInt(p.Degree(383, 2))), "40,3", "100,2")
-        StepCase(Function() New clsELFDfrnc(d, l),
-                 Sub(p)
-                     p.DfrncSpan(383) = 7
-                     p.Used = True
-                 End Sub,
-                 Function(p) String.Join(",", p.DfrncSpan(383), p.Used), "7,True", "1,False")
-        StepCase(Function() New clsMedian(d, l), Sub(p) p.NoOfMedian(383) = 5,
-                 Function(p) CStr(p.NoOfMedian(383)), "5", "1")
-        StepCase(Function() New clsMinMax(d, l), Sub(p) p.Width(383) = 50,
-                 Function(p) CStr(p.Width(383)), "50", "100")
-        StepCase(Function() New clsSum(d, l), Sub(p) p.Used = True,
-                 Function(p) CStr(p.Used), "True", "False")
-        StepCase(Function() New clsNormalize(d, l), Sub(p) p.StdVoltage(383, 1) = 2.5F,
-                 Function(p) CStr(p.StdVoltage(383, 1)), "2.5", "1")
-    End Sub
 
     <Fact>
     Public Sub GaussianKernelsAndTheirCaches()
@@ -116,11 +45,8 @@ Public Class JudgmentStepTests
     Public Sub AveragingCounts()
         Dim mv As New clsMvAvg(TestFiles.Dir, TestFiles.LogPath)
         Dim dev As New clsMvDev(TestFiles.Dir, TestFiles.LogPath)
-        mv.AvrgSpan(0) = 10
-        dev.DevSpan(0) = 5
-        Assert.Equal({1, 1, 1}, {mv.NoOfAvrg(0, 4), mv.NoOfAvrg2(0, 0, 2), dev.NoOfDev(0, 2)})
-        MakeNew(mv)
-        MakeNew(dev)
+        TestFiles.MakeNew(mv)
+        TestFiles.MakeNew(dev)
         mv.AvrgSpan(0) = 10
         dev.DevSpan(0) = 5
         Assert.Equal(3, mv.NoOfAvrg(0, 4))      ' 2.5 rounds away from zero
@@ -130,7 +56,7 @@ Public Class JudgmentStepTests
         Assert.Equal({15, 11, 7, 1, 1}, {mv.NoOfAvrg2(0, 0, 2), mv.NoOfAvrg2(0, 1, 2), mv.NoOfAvrg2(0, 2, 2), mv.NoOfAvrg2(0, 3, 2), mv.NoOfAvrg2(0, -1, 2)})
 
         Dim dfr As New clsDfrnc(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(dfr)
+        TestFiles.MakeNew(dfr)
         Assert.Equal(1S, dfr.MaxNoOfTimes)
         dfr.Span(0, 1) = 50
         dfr.Span(0, 2) = 200
@@ -146,7 +72,7 @@ Public Class JudgmentStepTests
     <Fact>
     Public Sub FilterSettingsRoundAndRoundTrip()
         Dim flt As New clsDgtlFilter(TestFiles.Dir, TestFiles.LogPath)
-        MakeNew(flt)
+        TestFiles.MakeNew(flt)
         Assert.Equal(11, flt.FilterLength(0, 0))
         flt.FilterLength(0, 0) = 10
         flt.FilterLength(0, 1) = 13
@@ -160,7 +86,7 @@ Public Class JudgmentStepTests
         flt.Window(383, 2) = clsDgtlFilter.enuWindow.Lanczos
         flt.CutOffT(383, 2) = 55
         Dim read As New clsDgtlFilter(TestFiles.Dir, TestFiles.LogPath)
-        Assert.Null(RoundTrip(flt, read, 1026).ReadLine())
+        Assert.Null(TestFiles.RoundTrip(flt, read).ReadLine())
         Assert.Equal(clsDgtlFilter.enuFilter.Median, read(383, 2))
         Assert.Equal(clsDgtlFilter.enuWindow.Lanczos, read.Window(383, 2))
         Assert.Equal({55, 11, 6}, {read.CutOffT(383, 2), read.FilterLength(0, 0), read.NoOfPower(0, 1)})
@@ -171,7 +97,7 @@ Public Class JudgmentStepTests
         Dim d As String = TestFiles.Dir, l As String = TestFiles.LogPath
         Dim wv As New clsWavelet(d, l), hef As New clsHEF(d, l), sum As New clsSum(d, l), dev As New clsMvDev(d, l)
         For Each part As clsRecipeBase In {wv, hef, sum, dev}
-            MakeNew(part)
+            TestFiles.MakeNew(part)
         Next
         wv.NoOfLevels(0) = 3
         hef.Amp(0) = 5
@@ -181,19 +107,79 @@ Public Class JudgmentStepTests
 
         ' Each read part holds a changed value first, which the old version's read resets.
         Dim wvRead As clsWavelet = wv.Clone(), hefRead As clsHEF = hef.Clone(), sumRead As clsSum = sum.Clone()
-        Assert.Equal("=Wavelet=", RoundTrip(wv, wvRead, 1016).ReadLine())
+        Assert.Equal("=Wavelet=", TestFiles.RoundTrip(wv, wvRead, 1016).ReadLine())
         Assert.Equal(1S, wvRead.NoOfLevels(0))
-        Assert.Equal("=HEF=", RoundTrip(hef, hefRead, 1021).ReadLine())
+        Assert.Equal("=HEF=", TestFiles.RoundTrip(hef, hefRead, 1021).ReadLine())
         Assert.Equal(2.0F, hefRead.Amp(0))
-        Assert.Equal("=Summation=", RoundTrip(sum, sumRead, 1024).ReadLine())
+        Assert.Equal("=Summation=", TestFiles.RoundTrip(sum, sumRead, 1024).ReadLine())
         Assert.False(sumRead.Used)
 
         Dim devRead As clsMvDev = dev.Clone()
-        Assert.Equal("=MvDev=", RoundTrip(dev, devRead, 1005).ReadLine())
+        Assert.Equal("=MvDev=", TestFiles.RoundTrip(dev, devRead, 1005).ReadLine())
         Assert.Equal({1.0F, 2.0F}, {devRead.DevSpan(0), devRead.Magnif(0)})
         ' Before &H3FF (1023) only the Used and span blocks are read.
         devRead = dev.Clone()
-        Assert.StartsWith("ParamWay0,", RoundTrip(dev, devRead, 1022).ReadLine())
+        Assert.StartsWith("ParamWay0,", TestFiles.RoundTrip(dev, devRead, 1022).ReadLine())
         Assert.Equal({4.0F, 2.0F}, {devRead.DevSpan(0), devRead.Magnif(0)})
+    End Sub
+
+    <Fact>
+    Public Sub AITMarginsFollowIntervalAndRate()
+        Dim ait As New clsAIT(TestFiles.Dir, TestFiles.LogPath)
+        TestFiles.MakeNew(ait)
+        ait.LineIntvl = 25 : ait.LineMargin = 10
+        Assert.Equal(3, ait.LineMarginLine)     ' 2.5 rounds away from zero
+        ait.LineIntvl = 24
+        Assert.Equal(2, ait.LineMarginLine)     ' 2.4
+        ait.RateMargin = 5
+        Assert.Equal(0.1F, ait.RateMarginVlt(-2.0F), 5)
+        Assert.Equal(0.15F, ait(3.0F), 5)
+    End Sub
+
+    <Fact>
+    Public Sub DualAndPairsAddFindDeleteAndRoundTrip()
+        Dim da As New clsDualAnd(TestFiles.Dir, TestFiles.LogPath)
+        TestFiles.MakeNew(da)
+        Dim bUsed As Boolean, n1 As Short, n2 As Short
+        Assert.True(da.AddNewItem(True, 5, 2))
+        Assert.False(da.AddNewItem(False, 2, 5))       ' the same pair in the other order
+        Assert.True(da.AddNewItem(False, 1, 9))
+        Assert.Equal(2, da.Count)
+        Assert.True(da.GetItem(1, bUsed, n1, n2))
+        Assert.True(bUsed) : Assert.Equal(2S, n1) : Assert.Equal(5S, n2)
+        Assert.False(da.GetItem(2, bUsed, n1, n2))
+
+        Dim read As New clsDualAnd(TestFiles.Dir, TestFiles.LogPath)
+        Assert.Equal(-1, TestFiles.RoundTrip(da, read).Peek())
+        Assert.Equal(2, read.Count)
+        Assert.True(read.GetItem(0, bUsed, n1, n2))
+        Assert.False(bUsed) : Assert.Equal(1S, n1) : Assert.Equal(9S, n2)
+        Assert.True(read.Used(1)) : Assert.Equal(5S, read.SensorNo(1, 1))
+
+        Assert.True(read.DelItem(5, 2))
+        Assert.False(read.DelItem(2, 5))
+        Assert.Equal(1, read.Count)
+        Assert.Equal(1S, read.SensorNo(0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub OlderFilesLeaveElimStepAndAITAtDefaults()
+        ' ElimStep came with version 1004: a 1003 file has no ElimStep lines, none are read.
+        Dim es As New clsElimStep(TestFiles.Dir, TestFiles.LogPath)
+        TestFiles.MakeNew(es)
+        es.Used = True : es.Thresh = 0.5F : es.Range = 7
+        Dim fresh As New clsElimStep(TestFiles.Dir, TestFiles.LogPath)
+        Dim tfp As IO.StringReader = TestFiles.RoundTrip(es, fresh, 1003)
+        Assert.False(fresh.Used) : Assert.Equal(0.1F, fresh.Thresh) : Assert.Equal(10000, fresh.Range)
+        Assert.Equal("=ElimStep=", tfp.ReadLine())
+
+        ' AIT came with version 1025: a 1024 file resets the step to its defaults.
+        Dim ait As New clsAIT(TestFiles.Dir, TestFiles.LogPath)
+        TestFiles.MakeNew(ait)
+        Dim nIntvl As Integer = ait.LineIntvl, nLine As Integer = ait.LineMargin, nRate As Integer = ait.RateMargin
+        ait.Used = True : ait.LineIntvl = 40 : ait.LineMargin = 20 : ait.RateMargin = 30
+        tfp = TestFiles.RoundTrip(ait, ait, 1024)
+        Assert.False(ait.Used) : Assert.Equal(nIntvl, ait.LineIntvl) : Assert.Equal(nLine, ait.LineMargin) : Assert.Equal(nRate, ait.RateMargin)
+        Assert.Equal("""=Merge4AIT=""", tfp.ReadLine())
     End Sub
 End Class

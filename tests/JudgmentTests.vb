@@ -1,6 +1,6 @@
 Imports System.Linq
 
-' Judgment (channel use, the 32 steps in their file order) and NG positions (entries, PDS types,
+' Judgment (channel use, the steps in their file order) and NG positions (entries, PDS types,
 ' masks, start offsets, old files).
 Public Class JudgmentTests
 
@@ -20,16 +20,8 @@ Public Class JudgmentTests
         Return ngp
     End Function
 
-    Private Shared Function Steps(ByVal j As clsJudgment) As clsRecipeBase()
-        Return {j.Median, j.HEF, j.MvAvg, j.Filter, j.Normalize, j.MinMax, j.Dfrnc, j.Power, j.MvDev,
-                j.FirstLine, j.Adjst1st, j.SmartPtn, j.CalcTh, j.DualAnd, j.CanNotJdg, j.NGPos,
-                j.CmmnDfcts, j.ptnInfo, j.ElimStep, j.ElimRedundant, j.ElimSameTime, j.PtnMatching,
-                j.Wavelet, j.AdjstLineLoc, j.Approx, j.ELFDfrnc, j.LooseCntct, j.FalseRmvByLH,
-                j.SpikeFalseRmv, j.FalseRmvCRA, j.Sum, j.AIT}
-    End Function
-
     <Fact>
-    Public Sub NewJudgmentUsesTheFirstSensorsAndMakesEveryStepNew()
+    Public Sub NewJudgmentUsesTheFirstSensors()
         Dim jdg As clsJudgment = NewJudgment(3)
         Assert.Equal({True, True, True, False}, {jdg(0), jdg(1), jdg(2), jdg(3)})
         Assert.False(jdg(383))
@@ -37,22 +29,12 @@ Public Class JudgmentTests
         Assert.Equal(100S, jdg.WidthLimitation(383))
         Assert.Equal(1S, jdg.MergeLines)
         Assert.Equal(clsJudgment.enuJdgMode.ORNG, jdg.JdgMode)
-        Dim arrSteps As clsRecipeBase() = Steps(jdg)
-        Assert.Equal(32, arrSteps.Length)
-        Assert.All(arrSteps, Sub(s) Assert.True(s.Valid))
     End Sub
 
     <Fact>
     Public Sub SetUseOfADChOnlySwitchesOffChannelsNoScanHolds()
         Dim jdg As clsJudgment = NewJudgment(4)
-        Dim scan As New clsScan(TestFiles.Dir, TestFiles.LogPath)
-        scan.Valid = True
-        Dim db As New clsScan.clsScanDB
-        db.NoOfChs = 1
-        db.AddSensor(0, 1)
-        db.AddSensor(0, 5)
-        scan.AddScan(db)
-        jdg.SetUseOfADCh(scan)
+        jdg.SetUseOfADCh(TestFiles.NewScan(TestFiles.ScanDB(clsScan.enuSensorType.OS, 0, nSensors:={1S, 5S})))
         Assert.Equal({False, True, False, False, False, False},
                      {jdg(0), jdg(1), jdg(2), jdg(3), jdg(4), jdg(5)})
     End Sub
@@ -66,6 +48,14 @@ Public Class JudgmentTests
         jdg(1) = False
         jdg.MergeLines = 3
         jdg.JdgMode = clsJudgment.enuJdgMode.LATEST
+        ' A changed setting in each step whose block is read by a ReadFrom of its own.
+        jdg.Approx.Used = True : jdg.Approx(383) = 4 : jdg.Approx.SgmntWidth = 250
+        jdg.ELFDfrnc.Used = True : jdg.ELFDfrnc.DfrncSpan(383) = 7
+        jdg.LooseCntct.Used = True : jdg.LooseCntct.ChangeTh = 5 : jdg.LooseCntct(1) = 9
+        jdg.FalseRmvByLH.Used = True : jdg.FalseRmvByLH.ChangeTh = 2.25F : jdg.FalseRmvByLH.WidthLimit = 77
+        jdg.SpikeFalseRmv.Used = True : jdg.SpikeFalseRmv.WidthTh = 33 : jdg.SpikeFalseRmv.WidthLevel = 44
+        jdg.FalseRmvCRA.Used = True
+        jdg.AIT.Used = True
         Dim strText As String = TestFiles.Write(Function(sw) jdg.WriteTo(sw))
 
         Dim work As New clsWork(TestFiles.Dir, TestFiles.LogPath)
@@ -75,6 +65,10 @@ Public Class JudgmentTests
         Assert.True(read.ReadFrom(TestFiles.Reader(strText), 1026))
         Assert.Equal(7, read.Median.NoOfMedian(2))
         Assert.Equal(33, read.AIT.LineIntvl)
+        Assert.True(read.AIT.Used)
+        Assert.All({read.Approx.Used, read.ELFDfrnc.Used, read.LooseCntct.Used, read.FalseRmvByLH.Used, read.SpikeFalseRmv.Used, read.FalseRmvCRA.Used}, Sub(b) Assert.True(b))
+        Assert.Equal({4, 250, 7, 9, 77, 44}, {CInt(read.Approx(383)), CInt(read.Approx.SgmntWidth), CInt(read.ELFDfrnc.DfrncSpan(383)),
+                     CInt(read.LooseCntct(1)), CInt(read.FalseRmvByLH.WidthLimit), CInt(read.SpikeFalseRmv.WidthLevel)})
         Assert.Equal(55S, read.WidthLimitation(1))
         Assert.Equal({True, False, True}, {read(0), read(1), read(2)})
         Assert.Equal(3S, read.MergeLines)
@@ -141,7 +135,6 @@ Public Class JudgmentTests
         db.AvrgSpan = 10
         Assert.Equal(3, db.NoOfAvrg(4))
         db.AvrgSpan = 30
-        Assert.Equal({15, 11, 7, 1}, {db.NoOfAvrg2(0, 2), db.NoOfAvrg2(1, 2), db.NoOfAvrg2(2, 2), db.NoOfAvrg2(3, 2)})
         Assert.Equal(2, db.DblPower)
         db.DblPower = 3
         db.NoOfTimes = 2

@@ -3,21 +3,6 @@ Imports Environment
 ' The whole recipe through clsRecipe (issue 8).
 Public Class RecipeTests
 
-    Private Shared Function NewScanDB(ByVal enmType As clsScan.enuSensorType, ByVal nDistance As Integer, ByVal nCells() As Short, ByVal nSensors() As Short) As clsScan.clsScanDB
-        Dim d As New clsScan.clsScanDB
-        d.SensorType = enmType
-        d.ScanDir = clsScan.enuLineDir.Ascending
-        d.Distance = nDistance
-        d.NoOfChs = 1
-        For Each n As Short In nCells
-            d.AddCell(0, n)
-        Next
-        For Each n As Short In nSensors
-            d.AddSensor(0, n)
-        Next
-        Return d
-    End Function
-
     ' Two cells, two sensors, 10 lines at 100 and 2 crossing lines at 50; an OS scan over both
     ' cells and sensors and a PDS scan over cell 0, sensor 0; controller 0 at pitch 5.
     Private Shared Function NewRecipe(Optional ByVal strDir As String = Nothing) As clsRecipe
@@ -25,8 +10,8 @@ Public Class RecipeTests
         r.MakeNewRecipe("WORK1", 2, 1, 2, 10, 2, 100.0, 50.0)
         r.Measurement.EncoderResolution(0) = 1
         r.Measurement.EncoderScaler(0) = 4
-        r.Scan.AddScan(NewScanDB(clsScan.enuSensorType.OS, 10000, {0S, 1S}, {0S, 1S}))
-        r.Scan.AddScan(NewScanDB(clsScan.enuSensorType.PDS, 10000, {0S}, {0S}))
+        r.Scan.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.OS, 0, 1, {0S, 1S}, {0S, 1S}, 10000))
+        r.Scan.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.PDS, 0, 1, {0S}, {0S}, 10000))
         Return r
     End Function
 
@@ -186,7 +171,7 @@ Public Class RecipeTests
         src.CalcThSts.Sigma = 4.5F
         Dim dst As New clsRecipe(TestFiles.Dir, TestFiles.LogPath)
         dst.MakeNewRecipe("WORK2", 2, 1, 2, 10, 2, 100.0, 50.0)
-        dst.Scan.AddScan(NewScanDB(clsScan.enuSensorType.OS, 10000, {0S, 1S}, {0S, 1S}))
+        dst.Scan.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.OS, 0, 1, {0S, 1S}, {0S, 1S}, 10000))
         Dim objWork = dst.Work
         Dim objScan = dst.Scan
         Dim nMask() As Integer = {0, 0}
@@ -219,6 +204,19 @@ Public Class RecipeTests
         Assert.Equal(0, r.Judgment.NGPos.StartOffsetArray.GetUpperBound(1))
         Assert.Null(r.Judgment.ptnInfo.SearchItem(0, 1))
         Assert.NotNull(r.Judgment.ptnInfo.SearchItem(0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub CloneOfAWorkWithAGrownBlockHasItsOwnWork()
+        Dim r = NewRecipe()
+        Dim nIdx As Integer = r.Work.PtnInfoIdxByID(r.Work.AddPtnInfoDB())
+        r.Work.GetDBByIdx(nIdx).AddPtnBlk()
+        r.Work(nIdx) = 2                            ' block 1 has no arrays
+        r.Work.PtnPitch(nIdx, 0, 0) = 5.0
+        Dim c = r.Clone()
+        Assert.NotSame(r.Work, c.Work)
+        c.Work.PtnPitch(nIdx, 0, 0) = 7.0
+        Assert.Equal(5.0, r.Work.PtnPitch(nIdx, 0, 0))
     End Sub
 
     <Fact>

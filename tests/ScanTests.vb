@@ -1,32 +1,18 @@
 ' Scan list and block, first line, first-line and line-location adjustment (issue 4).
 Public Class ScanTests
 
-    Private Shared Function NewScan(ByVal enmType As clsScan.enuSensorType, ByVal nLink As Short, Optional ByVal nChs As Short = 1) As clsScan.clsScanDB
-        Dim d As New clsScan.clsScanDB
-        d.SensorType = enmType
-        d.LinkedScanNo = nLink
-        d.NoOfChs = nChs
-        Return d
-    End Function
-
-    Private Shared Function NewRecipeScan() As clsScan
-        Dim sc As New clsScan(TestFiles.Dir, TestFiles.LogPath)
-        sc.MakeNewRecipe("W", 4, 1, 4, 100, 10, 1.0, 1.0)
-        Return sc
-    End Function
-
     <Fact>
     Public Sub ScanListEditsAndCounts()
         ' Counts read 0 until the recipe is made or read.
         Dim fresh As New clsScan(TestFiles.Dir, TestFiles.LogPath)
-        fresh.AddScan(NewScan(clsScan.enuSensorType.OS, 0))
+        fresh.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.OS, 0))
         Assert.Equal(0S, fresh.NoOfScans)
 
-        Dim sc = NewRecipeScan()
-        sc.AddScan(NewScan(clsScan.enuSensorType.OS, 0))
-        sc.AddScan(NewScan(clsScan.enuSensorType.PDS, 1))
-        sc.AddScan(NewScan(clsScan.enuSensorType.ELF, 2))
-        sc.InsScan(NewScan(clsScan.enuSensorType.PDS, 0), 0)       ' PDS OS PDS ELF
+        Dim sc = TestFiles.NewScan()
+        sc.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.OS, 0))
+        sc.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.PDS, 1))
+        sc.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.ELF, 2))
+        sc.InsScan(TestFiles.ScanDB(clsScan.enuSensorType.PDS, 0), 0)       ' PDS OS PDS ELF
         Assert.Equal(4S, sc.NoOfScans)
         Assert.Equal(2S, sc.NoOfOSScans)
         Assert.Equal(2S, sc.NoOfPDSScans)
@@ -54,8 +40,8 @@ Public Class ScanTests
 
     <Fact>
     Public Sub ScanBlockSurvivesWriteAndRead()
-        Dim sc = NewRecipeScan()
-        Dim d = NewScan(clsScan.enuSensorType.OS, 1, 2)
+        Dim sc = TestFiles.NewScan()
+        Dim d = TestFiles.ScanDB(clsScan.enuSensorType.OS, 1, 2)
         d.ScanDir = clsScan.enuLineDir.Descending
         d.Distance = 1500
         d.CtrlData = 2
@@ -63,10 +49,10 @@ Public Class ScanTests
         d.AddCell(0, 3) : d.AddCell(0, 1)
         d.AddSensor(0, 5) : d.AddSensor(0, 4) : d.AddSensor(1, 7)   ' channel 1 has no cells
         sc.AddScan(d)
-        Dim p = NewScan(clsScan.enuSensorType.PDS, 1)
+        Dim p = TestFiles.ScanDB(clsScan.enuSensorType.PDS, 1)
         p.AddCell(0, 2)                                             ' and no sensors
         sc.AddScan(p)
-        sc.AddScan(NewScan(clsScan.enuSensorType.ELFCntct, 2, 0))
+        sc.AddScan(TestFiles.ScanDB(clsScan.enuSensorType.ELFCntct, 2, 0))
 
         Dim strText = TestFiles.Write(Function(sw) sc.WriteTo(sw))
         Dim tfp = TestFiles.Reader(strText & "Next" & vbCrLf)
@@ -83,10 +69,10 @@ Public Class ScanTests
 
     <Fact>
     Public Sub MultiScanGroupsAndDistances()
-        Dim sc = NewRecipeScan()
+        Dim sc = TestFiles.NewScan()
         Dim nLinks() As Short = {1, 2, 2, 3}                        ' 0 -> 1 -> 2, and 3 alone
         For i = 0 To 3
-            Dim d = NewScan(clsScan.enuSensorType.OS, nLinks(i))
+            Dim d = TestFiles.ScanDB(clsScan.enuSensorType.OS, nLinks(i))
             d.Distance = (i + 1) * 100
             sc.AddScan(d)
         Next
@@ -113,15 +99,15 @@ Public Class ScanTests
     ' OS scan 0: ch0 cells 1,3 sensors 11,14; ch1 cell 2 sensor 12. PDS scan 1: cells 1,5 sensor
     ' 20. ELF scan 2: cell 4 sensor 13.
     Private Shared Function LookupScan() As clsScan
-        Dim sc = NewRecipeScan()
-        Dim o = NewScan(clsScan.enuSensorType.OS, 0, 2)
+        Dim sc = TestFiles.NewScan()
+        Dim o = TestFiles.ScanDB(clsScan.enuSensorType.OS, 0, 2)
         o.AddCell(0, 3) : o.AddCell(0, 1) : o.AddSensor(0, 14) : o.AddSensor(0, 11)
         o.AddCell(1, 2) : o.AddSensor(1, 12)
         sc.AddScan(o)
-        Dim p = NewScan(clsScan.enuSensorType.PDS, 1)
+        Dim p = TestFiles.ScanDB(clsScan.enuSensorType.PDS, 1)
         p.AddCell(0, 5) : p.AddCell(0, 1) : p.AddSensor(0, 20)
         sc.AddScan(p)
-        Dim e = NewScan(clsScan.enuSensorType.ELF, 2)
+        Dim e = TestFiles.ScanDB(clsScan.enuSensorType.ELF, 2)
         e.AddCell(0, 4) : e.AddSensor(0, 13)
         sc.AddScan(e)
         Return sc
@@ -156,7 +142,7 @@ Public Class ScanTests
 
     <Fact>
     Public Sub CellAndSensorListsStaySorted()
-        Dim d = NewScan(clsScan.enuSensorType.OS, 0)
+        Dim d = TestFiles.ScanDB(clsScan.enuSensorType.OS, 0)
         d.AddCell(0, 7) : d.AddCell(0, 2) : d.AddCell(0, 5)
         d.AddSensor(0, 9) : d.AddSensor(0, 3)
         Assert.Equal(New Short() {2S, 5S, 7S}, d.Cells(0))
@@ -211,6 +197,21 @@ Public Class ScanTests
         Assert.Equal(nLine, fl.LineNoFromWavePos(0, 0, clsScan.enuLineDir.Descending, nWave, nCell))
         Assert.Equal(1S, nCell)
         Assert.Equal(-1, fl.LineNoFromWavePos(0, 0, clsScan.enuLineDir.Ascending, CInt(2 * dLen), nCell))
+    End Sub
+
+    <Fact>
+    Public Sub LineNoFromWavePosKeepsToTheScanAsked()
+        ' Scan 0's last record on channel 3 is followed by scan 1's record on channel 3, cell 2.
+        Dim w As New clsWork(TestFiles.Dir, TestFiles.LogPath)
+        w.MakeNewRecipe("W", 4, 1, 4, 101, 11, 100.0, 50.0)
+        Dim fl As New cls1stLine(TestFiles.Dir, TestFiles.LogPath)
+        fl.Work = w
+        fl.AddItem(New cls1stLine.cls1stLineDB(0, 3, 0, 0))
+        fl.AddItem(New cls1stLine.cls1stLineDB(1, 3, 2, 100000))
+        fl.SortItems()
+        Dim nCell As Short = -1
+        Assert.Equal(-1, fl.LineNoFromWavePos(0, 3, clsScan.enuLineDir.Ascending, 101000, nCell))
+        Assert.Equal(-1S, nCell)
     End Sub
 
     <Fact>
