@@ -159,13 +159,21 @@ Public Class ScanTests
         Assert.Equal(New Short() {1S, 5S}, sc.Cells(1, 0))
     End Sub
 
-    <Fact>
-    Public Sub FirstLineRecordsAndPositions()
+    ' A new first-line part over a new work of nCells cells and sensors in nRows rows, 101 lines
+    ' at 100 and 11 crossing lines at 50.
+    Private Shared Function NewFirstLine(ByVal nCells As Short, ByVal nRows As Short) As cls1stLine
         Dim w As New clsWork(TestFiles.Dir, TestFiles.LogPath)
-        w.MakeNewRecipe("W", 4, 2, 4, 101, 11, 100.0, 50.0)
+        w.MakeNewRecipe("W", nCells, nRows, nCells, 101, 11, 100.0, 50.0)
         Dim fl As New cls1stLine(TestFiles.Dir, TestFiles.LogPath)
         fl.Work = w
-        fl.MakeNewRecipe("W", 4, 2, 4, 101, 11, 100.0, 50.0)
+        fl.MakeNewRecipe("W", nCells, nRows, nCells, 101, 11, 100.0, 50.0)
+        Return fl
+    End Function
+
+    <Fact>
+    Public Sub FirstLineRecordsAndPositions()
+        Dim fl = NewFirstLine(4, 2)
+        Dim w = fl.Work
         ' Two rows: sensors 0-1 with cells 0-1, sensors 2-3 with cells 2-3.
         Assert.Equal(8, fl.FirstLines.Count)
         Assert.Null(fl.SearchItem(0, 0, 2))
@@ -202,10 +210,8 @@ Public Class ScanTests
     <Fact>
     Public Sub LineNoFromWavePosKeepsToTheScanAsked()
         ' Scan 0's last record on channel 3 is followed by scan 1's record on channel 3, cell 2.
-        Dim w As New clsWork(TestFiles.Dir, TestFiles.LogPath)
-        w.MakeNewRecipe("W", 4, 1, 4, 101, 11, 100.0, 50.0)
-        Dim fl As New cls1stLine(TestFiles.Dir, TestFiles.LogPath)
-        fl.Work = w
+        Dim fl = NewFirstLine(4, 1)
+        fl.ClearItems()
         fl.AddItem(New cls1stLine.cls1stLineDB(0, 3, 0, 0))
         fl.AddItem(New cls1stLine.cls1stLineDB(1, 3, 2, 100000))
         fl.SortItems()
@@ -216,11 +222,7 @@ Public Class ScanTests
 
     <Fact>
     Public Sub FirstLineBlockSurvivesWriteAndRead()
-        Dim w As New clsWork(TestFiles.Dir, TestFiles.LogPath)
-        w.MakeNewRecipe("W", 2, 1, 2, 101, 11, 100.0, 50.0)
-        Dim fl As New cls1stLine(TestFiles.Dir, TestFiles.LogPath)
-        fl.Work = w
-        fl.MakeNewRecipe("W", 2, 1, 2, 101, 11, 100.0, 50.0)
+        Dim fl = NewFirstLine(2, 1)
         fl.SearchWay = cls1stLine.enuSearchWay.Dynamic
         fl.SearchRange = 100
         fl.MaxInterval = 200
