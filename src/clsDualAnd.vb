@@ -114,9 +114,12 @@ Imports Foundation
             If (1 < nSen) Then
                 Exit Property
             End If
-            CType(malAndDB.Item(nIdx), clsAndDB).SensorNo(nSen) = sSen
-            ' Changing a sensor number can move the pair in the order. Re-sorting keeps
+            Dim oAndDB As clsAndDB = CType(malAndDB.Item(nIdx), clsAndDB)
+            oAndDB.SensorNo(nSen) = sSen
+            ' Rebuilt so the lower number is stored first again, as AddNewItem and DelItem
+            ' expect. Changing a sensor number can move the pair in the order. Re-sorting keeps
             ' BinarySearch valid, but the pair's index may differ afterwards.
+            malAndDB.Item(nIdx) = New clsAndDB(oAndDB.Used, oAndDB.SensorNo(0), oAndDB.SensorNo(1))
             malAndDB.Sort()
         End Set
     End Property

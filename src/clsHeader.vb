@@ -101,9 +101,13 @@ HandleErr:
         '見出し↓
         tfp.ReadLine()
 
-        ' Fields are separated by commas with no quoting. A comma inside a name or remark
-        ' splits it into extra fields and shifts the later ones.
-        sLines = Split(tfp.ReadLine, ",")
+        ' Fields are separated by commas; WriteTo quotes a field that holds a comma or a quote.
+        Using oParser As New FileIO.TextFieldParser(New IO.StringReader(tfp.ReadLine))
+            oParser.SetDelimiters(",")
+            oParser.HasFieldsEnclosedInQuotes = True
+            oParser.TrimWhiteSpace = False
+            sLines = oParser.ReadFields()
+        End Using
 
         mudtHeader.strWorkName = sLines(0)
         mudtHeader.strWorkRemark = sLines(1)
@@ -135,9 +139,9 @@ HandleErr:
         sw.WriteLine("*Header****************************************")
 
         ' The field order must match ReadFrom: name, remark, initial recipe name.
-        sw.WriteLine("{0},{1},{2}", mudtHeader.strWorkName, _
-                                    mudtHeader.strWorkRemark, _
-                                    mudtHeader.strIniRcpName)
+        sw.WriteLine("{0},{1},{2}", Quote(mudtHeader.strWorkName), _
+                                    Quote(mudtHeader.strWorkRemark), _
+                                    Quote(mudtHeader.strIniRcpName))
 
         Return bRet
 
@@ -146,6 +150,13 @@ HandleErr:
         Const csFUNC_NAME As String = ".WriteTo"
         MyMsgBox(LogPathAtNew, Me.GetType.ToString _
                                      & csFUNC_NAME & "[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
+    End Function
+
+    ' A field that holds a comma or a quote goes in quotes, its quotes doubled; others stay as
+    ' they are.
+    Private Shared Function Quote(ByVal strField As String) As String
+        If InStr(strField, ",") = 0 AndAlso InStr(strField, """") = 0 Then Return strField
+        Return """" & Replace(strField, """", """""") & """"
     End Function
 
     'コピー

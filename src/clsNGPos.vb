@@ -453,9 +453,9 @@ ErrorHandler:
             (ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As clsPDSType
             On Error GoTo ErrorHandler
             Dim strWk() As String = Split(tfp.ReadLine(), ",")
-            ' Fields are ID, name and detections per line. A name containing a comma would
-            ' shift the fields, since WriteTo writes the name unquoted.
-            Dim objType As New clsPDSType(CInt(strWk(0)), strWk(1), CShort(strWk(2)))
+            ' Fields are ID, name and detections per line. WriteTo writes the name unquoted, so
+            ' the name is every field between the first and the last.
+            Dim objType As New clsPDSType(CInt(strWk(0)), String.Join(",", strWk, 1, UBound(strWk) - 1), CShort(strWk(UBound(strWk))))
             Return objType
 
 ErrorHandler:
@@ -1206,8 +1206,8 @@ ErrorHandler:
     End Sub
 
     Friend Overrides Function ReadFrom(ByRef tfp As System.IO.StringReader, ByVal nVersion As Integer) As Boolean
-        ' The value from MyBase.ReadFrom is returned unless a later step raises an error,
-        ' which returns False.
+        ' The value from MyBase.ReadFrom is returned unless a later step raises an error or an
+        ' entry, type or mask cannot be read, which returns False.
         On Error GoTo ErrorHandler
         Dim nIdx As Integer
         Dim i As Integer
@@ -1227,7 +1227,7 @@ ErrorHandler:
         mnNoOfPosDB = CShort(strWk(1))         ' DBの数
         ' NGポジションの入力値読み込み
         For nIdx = 0 To UBound(mobjNGPosDB)
-            mobjNGPosDB(nIdx).ReadFrom(tfp, nVersion)
+            If Not mobjNGPosDB(nIdx).ReadFrom(tfp, nVersion) Then ReadFrom = False
         Next
 
         '=============================
@@ -1239,8 +1239,8 @@ ErrorHandler:
             objType = clsPDSType.ReadFrom(tfp, nVersion)
             ' Types are added in the order read. Lookups by ID use BinarySearch, so the types
             ' must appear sorted by ID, as WriteTo writes them from the list AddPDSType keeps
-            ' sorted.
-            malPDSType.Add(objType)
+            ' sorted. A type that cannot be read is left out and fails the read.
+            If objType Is Nothing Then ReadFrom = False Else malPDSType.Add(objType)
         Next
 
         '=============================
@@ -1254,8 +1254,9 @@ ErrorHandler:
             For nIdx = 0 To nElem - 1
                 objMask = clsPDSMask.ReadFrom(tfp, nVersion)
                 ' Masks are added in the order read, without merging. WriteTo writes them in
-                ' sorted list order, which preserves the sort MaskON and DoMerge rely on.
-                malPDSMask.Add(objMask)
+                ' sorted list order, which preserves the sort MaskON and DoMerge rely on. A mask
+                ' that cannot be read is left out and fails the read.
+                If objMask Is Nothing Then ReadFrom = False Else malPDSMask.Add(objMask)
             Next
         End If
 

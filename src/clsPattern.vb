@@ -362,7 +362,7 @@ Partial Public Class clsPattern : Inherits Foundation.clsMyClassBase
             Select Case nIdx
                 Case 0                          '第一サイド
                     '先頭からチェックする
-                    For nLineNo = 0 To (nLineLength / 2) - 1
+                    For nLineNo = 0 To (nLineLength \ 2) - 1
                         If Me.Mask(nLineNo) = False Then
                             Exit For
                         End If
@@ -370,7 +370,7 @@ Partial Public Class clsPattern : Inherits Foundation.clsMyClassBase
                     Next nLineNo
                 Case 1
                     '後方からチェックする
-                    For nLineNo = nLineLength - 1 To (nLineLength / 2) Step -1
+                    For nLineNo = nLineLength - 1 To (nLineLength \ 2) Step -1
                         If Me.Mask(nLineNo) = False Then
                             Exit For
                         End If
@@ -979,6 +979,8 @@ ErrExit:
         ' A False return can leave the object partly loaded: the AD-ch#, the cell number and the
         ' buffer sizes may already be replaced.
         ReadFrom = False
+        ' Pads a short or missing split so the message below can name both fields.
+        If strItems Is Nothing OrElse strItems.Length < 3 Then ReDim Preserve strItems(2)
         Msg = "{0}.ReadFrom[{1}]{2}{3}strItems(1)={4}, strItems(2)={5}"
         Msg = String.Format(Msg, Me.GetType.ToString, Err.Number, Err.Description, vbNewLine, strItems(1), strItems(2))
         MyMsgBox(LogPathAtNew, Msg, My.Application.Info.Title, MsgBoxStyle.OkOnly)

@@ -588,7 +588,8 @@ ErrHandler:
 
             With objTmplt
                 .Clear()
-                saTextLine = Split(tfp.ReadLine, ",", -1)
+                ' At most 2 fields, so a comma in the name stays in it.
+                saTextLine = Split(tfp.ReadLine, ",", 2)
                 .mstrName = saTextLine(1)
                 saTextLine = Split(tfp.ReadLine, ",", -1)
                 .mbUsed = CBool(saTextLine(1))
@@ -951,15 +952,18 @@ ErrHandler:
             Dim nPos As Integer
             Dim saTextLine() As String
             Dim fSignal As New List(Of Single)
+            Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
             ' A missing file leaves the template unchanged.
             If Not (System.IO.File.Exists(strPath)) Then Exit Sub
+            ' Numbers are read as SaveWave writes them, with a period.
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
 
             '	ƒeƒLƒXƒgƒtƒ@ƒCƒ‹‚Ì“Ç‚İ‚İ
             Using tfp As New Microsoft.VisualBasic.FileIO.TextFieldParser(strPath)
                 tfp.TextFieldType = FileIO.FieldType.Delimited
                 tfp.Delimiters = New String() {","}
-                saTextLine = Split(tfp.ReadLine, ",", -1)
+                saTextLine = Split(tfp.ReadLine, ",", 2)
                 mstrName = saTextLine(1)
                 saTextLine = Split(tfp.ReadLine, ",", -1)
                 mbUsed = CBool(saTextLine(1))
@@ -1018,6 +1022,7 @@ ErrHandler:
                 For nSecIdx = 0 To nLen - 1
                     fSignal.Add(CSng(tfp.ReadLine))
                 Next
+                Threading.Thread.CurrentThread.CurrentCulture = oCulture
                 '	[-7]”–ô¯»ÂĞß!! dˆ«±Ñ Ü¨Ü¤®ğU
             End Using
 
@@ -1034,6 +1039,7 @@ ErrHandler:
             Call CalcSigma()
             Exit Sub
 ErrHandler:
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
             MsgBox(Me.GetType.ToString & ".LoadWave[" & Err.Number & "]" & Err.Description, MsgBoxStyle.OkOnly, "Error")
         End Sub
 
@@ -1048,6 +1054,10 @@ ErrHandler:
             Dim sb As New System.Text.StringBuilder
             Dim nPos As Integer
             Dim nIdxItems As Integer
+            ' Numbers go into the file with a period whatever the thread's culture, whose decimal
+            ' comma would split a field.
+            Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
             '	 “Ü‚È‚¢‚Æ‚«‚Ífƒpƒ‰ƒ[ƒ^‚ğŒ©‚ë€ĞL¯Ü
             Using sw As New System.IO.StreamWriter(strPath)
                 sw.WriteLine("Name,{0}", mstrName)
@@ -1113,8 +1123,10 @@ ErrHandler:
                 '	[-7]”–ô¯»ÂĞß!! dˆ«±Ñ Ü¨Ü¤®ğU
 
             End Using
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
             Exit Sub
 ErrHandler:
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
             MsgBox(Me.GetType.ToString & ".SaveWave[" & Err.Number & "]" & Err.Description, MsgBoxStyle.OkOnly, "Error")
         End Sub
         ''' <summary>
@@ -1453,8 +1465,10 @@ ErrHandler:
             nTPCnt = CInt(sa(1))
             For nIdx = 0 To nTPCnt - 1
                 ' Each template reads its own block from the same reader, so the count must
-                ' match the number of blocks that follow.
-                malTemplate.Add(clsTemplate.ReadFrom(tfp, nVersion))
+                ' match the number of blocks that follow. One that cannot be read is left out and
+                ' fails the read.
+                Dim objTmplt As clsTemplate = clsTemplate.ReadFrom(tfp, nVersion)
+                If objTmplt Is Nothing Then ReadFrom = False Else malTemplate.Add(objTmplt)
             Next
 
             If 1012 <= nVersion Then
@@ -1486,7 +1500,7 @@ ErrHandler:
         sw.WriteLine("=PtnMatching=")
         sw.WriteLine("NoOfTemplates,{0}", malTemplate.Count)
         For nIdx = 0 To malTemplate.Count - 1
-            CType(malTemplate(nIdx), clsTemplate).WriteTo(sw)
+            If Not CType(malTemplate(nIdx), clsTemplate).WriteTo(sw) Then WriteTo = False
         Next
         sw.WriteLine("FalseCancel,{0},{1},{2}", CInt(mudtCanFalse.bElimSwelledTh), mudtCanFalse.fInterval, mudtCanFalse.fRateThresh)
         Exit Function

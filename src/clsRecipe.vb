@@ -780,6 +780,10 @@ ErrHnd:
         On Error GoTo ErrHnd
 
         Dim bRet As Boolean = False
+        ' Numbers go into the file with a period whatever the thread's culture, whose decimal
+        ' comma would split a field; the readers below read them the same way.
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
 
         ' Opening a StreamWriter on a path replaces any existing file.
         Using fp As New System.IO.StreamWriter(strFile)
@@ -788,6 +792,7 @@ ErrHnd:
             fp.WriteLine("Version,{0}", conVer)
             bRet = WriteTo(fp)
         End Using
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
 
         ' The paths move whenever no exception occurs, even if WriteTo returns False. A copy
         ' leaves the paths and NewKensaData unchanged.
@@ -802,6 +807,7 @@ ErrHnd:
         Return bRet
 
 ErrHnd:
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".WriteToFile[" & CStr(Err.Number) & "]" & Err.Description, My.Application.Info.Title)
 
         Return bRet
@@ -819,6 +825,7 @@ ErrHnd:
 
         Dim bRet As Boolean = False
         Dim strData As String
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
         If Not System.IO.File.Exists(strFile) Then
             RaiseEvent CannotReadRecipe()
@@ -830,10 +837,12 @@ ErrHnd:
         End Using
 
         ' The version line is read as PeekHeader reads it, then every part in file order.
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         Using tfp As New System.IO.StringReader(strData)
             mnVersion = CInt(Split(tfp.ReadLine(), ",")(1))
             bRet = ReadFrom(tfp, mnVersion)
         End Using
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
 
         If bRet Then
             mstrPrevPath = mstrCurPath
@@ -844,6 +853,7 @@ ErrHnd:
         Return bRet
 
 ErrHnd:
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".ReadFromFile[" & CStr(Err.Number) & "]" & Err.Description, My.Application.Info.Title)
         RaiseEvent CannotReadRecipe()
 
@@ -866,6 +876,7 @@ ErrHnd:
         Dim objWork As New clsWork(AppPath, LogPathAtNew)
         Dim strData As String = ""
         Dim strLine As String = Nothing
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
         ' A missing file returns Nothing without a message.
         If Not System.IO.File.Exists(strFile) Then
@@ -879,6 +890,7 @@ ErrHnd:
         ' テキストファイルの内容を一行ずつ取り出す
         Dim tfp As New System.IO.StringReader(strData)
         Dim strTmp() As String
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         Using tfp
             ' Field 1 of the version line is read here. A first line without a comma raises an
             ' error, which ends in the handler and returns Nothing.
@@ -887,6 +899,7 @@ ErrHnd:
             objHeader.ReadFrom(tfp, nVersion)
             objWork.ReadFrom(tfp, nVersion)
         End Using
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
 
         ' 文字列の作成
         strLine = String.Format("{0},{1},{2},{3},{4}", _
@@ -904,6 +917,7 @@ ErrHnd:
         Return strLine
 
 ErrHnd:
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".PeekHeader[" & CStr(Err.Number) & "]" & Err.Description, My.Application.Info.Title)
 
         Return strLine
@@ -925,6 +939,7 @@ ErrHnd:
         Dim objWork As New clsWork(AppPath, LogPathAtNew)
         Dim objCalcThSts As New clsCalcThSts(AppPath, LogPathAtNew)
         Dim strData As String = ""
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
         If Not System.IO.File.Exists(strFile) Then
             Return Nothing
@@ -938,6 +953,7 @@ ErrHnd:
         PeekCalcThSts = Nothing
         Dim tfp As New System.IO.StringReader(strData)
         Dim strTmp() As String
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         Using tfp
             strTmp = Split(tfp.ReadLine, ",")
             nVersion = CInt(strTmp(1))
@@ -951,6 +967,7 @@ ErrHnd:
                 PeekCalcThSts = objCalcThSts
             End If
         End Using
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
 
         objHeader.Dispose()
         objWork.Dispose()
@@ -963,6 +980,7 @@ ErrHnd:
         Return PeekCalcThSts
 
 ErrHnd:
+        Threading.Thread.CurrentThread.CurrentCulture = oCulture
         MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".PeekCalcThSts[" & CStr(Err.Number) & "]" & Err.Description, My.Application.Info.Title)
 
         Return PeekCalcThSts

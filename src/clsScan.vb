@@ -1711,7 +1711,8 @@ ErrorHandler:
 
         ' Checks every scan from the first to the last OS-family scan, including other types
         ' between them, and gives -1 when none matches. With no OS-family scan both bounds are 0,
-        ' so only scan 0 is checked.
+        ' so only scan 0 is checked; with no scan at all there is none to check.
+        If malScan.Count = 0 Then Exit Function
         For nScanNo = FirstOSScanNo() To LastOSScanNo()
             If CheckIfScanMenGroup(nScanNo, nTgCell, nTgADCh, nChNo) Then
                 Return nScanNo
@@ -2710,7 +2711,7 @@ ErrorHandler:
             Return objScanDB
 
 ErrorHandler:
-            MsgBox(Me.GetType().ToString & ".Clone[" & Err.Number & "]" & Err.Description, CType(My.Application.Info.Title, MsgBoxStyle))
+            MsgBox(Me.GetType().ToString & ".Clone[" & Err.Number & "]" & Err.Description, , My.Application.Info.Title)
             ' On error, the partly copied object is returned.
             Return objScanDB
         End Function
@@ -2746,7 +2747,7 @@ ErrorHandler:
             Exit Function
 
 ErrorHandler:
-            MsgBox(Me.GetType().ToString & ".AddCell[" & Err.Number & "]" & Err.Description, CType(My.Application.Info.Title, MsgBoxStyle))
+            MsgBox(Me.GetType().ToString & ".AddCell[" & Err.Number & "]" & Err.Description, , My.Application.Info.Title)
 
         End Function
 
@@ -2792,7 +2793,7 @@ ErrorHandler:
             Exit Function
 
 ErrorHandler:
-            MsgBox(Me.GetType().ToString & ".DelCell[" & Err.Number & "]" & Err.Description, CType(My.Application.Info.Title, MsgBoxStyle))
+            MsgBox(Me.GetType().ToString & ".DelCell[" & Err.Number & "]" & Err.Description, , My.Application.Info.Title)
 
         End Function
 
@@ -2808,7 +2809,7 @@ ErrorHandler:
             Exit Sub
 
 ErrorHandler:
-            MsgBox(Me.GetType().ToString & ".DelCellRev2[" & Err.Number & "]" & Err.Description, CType(My.Application.Info.Title, MsgBoxStyle))
+            MsgBox(Me.GetType().ToString & ".DelCellRev2[" & Err.Number & "]" & Err.Description, , My.Application.Info.Title)
         End Sub
 #End Region
 
@@ -2840,7 +2841,7 @@ ErrorHandler:
             Exit Function
 
 ErrorHandler:
-            MsgBox(Me.GetType().ToString & ".AddSensor[" & Err.Number & "]" & Err.Description, CType(My.Application.Info.Title, MsgBoxStyle))
+            MsgBox(Me.GetType().ToString & ".AddSensor[" & Err.Number & "]" & Err.Description, , My.Application.Info.Title)
 
         End Function
 
@@ -2884,7 +2885,7 @@ ErrorHandler:
             Exit Function
 
 ErrorHandler:
-            MsgBox(Me.GetType().ToString & ".DelSensor[" & Err.Number & "]" & Err.Description, CType(My.Application.Info.Title, MsgBoxStyle))
+            MsgBox(Me.GetType().ToString & ".DelSensor[" & Err.Number & "]" & Err.Description, , My.Application.Info.Title)
 
         End Function
 #End Region

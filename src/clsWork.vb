@@ -697,8 +697,8 @@ ErrorHandler:
                     sb.Append("Pitchs,")
                     For i = 0 To .nNoOfPitchs - 1
                         ' Pitches are written with the current culture and read back with
-                        ' CDbl. Both must run under a culture whose decimal separator is not
-                        ' the comma used as the field separator.
+                        ' CDbl. clsRecipe's file functions set the invariant culture for both,
+                        ' whose decimal separator is not the comma used as the field separator.
                         sb.Append(.dPitch(i))
                         sb.Append(",")
                     Next i
@@ -1665,6 +1665,7 @@ ErrorHandler:
                 If 0 <= nCellNo Then
                     If .mudtMapInfo.CellMap.Length > nCellNo Then
                         .mudtMapInfo.CellMap(nCellNo).rect = Value
+                        mbModified = True
                     End If
                 End If
             End With
@@ -1722,6 +1723,7 @@ ErrorHandler:
                 If 0 <= nCellNo Then
                     If .mudtMapInfo.CellMap.Length > nCellNo Then
                         .mudtMapInfo.CellMap(nCellNo).nColIdx = Value
+                        mbModified = True
                     End If
                 End If
             End With
@@ -2041,8 +2043,8 @@ ErrorHandler:
             End If
             malPtnInfoDB.Insert(nPtnInfoDBIdx, clsPtnInfo)
 
-            ' The DB reads its own lines right after its ID line.
-            clsPtnInfo.ReadFrom(tfp, nVersion)
+            ' The DB reads its own lines right after its ID line; its failure fails the read.
+            If Not clsPtnInfo.ReadFrom(tfp, nVersion) Then ReadFrom = False
         Next nLoopIdx1
 
         nLineWork = Split(tfp.ReadLine(), ",")
@@ -2055,7 +2057,8 @@ ErrorHandler:
 
         With Me
             For nLoopIdx1 = 0 To mnNoOfCells - 1
-                nLineWork = Split(tfp.ReadLine(), ",")
+                ' At most 8 fields: the name, last, keeps any comma it holds.
+                nLineWork = Split(tfp.ReadLine(), ",", 8)
 
                 .mudtMapInfo.CellMap(nLoopIdx1).rect.X = CInt(nLineWork(1))
                 .mudtMapInfo.CellMap(nLoopIdx1).rect.Y = CInt(nLineWork(2))
@@ -2063,7 +2066,6 @@ ErrorHandler:
                 .mudtMapInfo.CellMap(nLoopIdx1).rect.Height = CInt(nLineWork(4))
                 .mudtMapInfo.CellMap(nLoopIdx1).nRowIdx = CShort(nLineWork(5))
                 .mudtMapInfo.CellMap(nLoopIdx1).nColIdx = CShort(nLineWork(6))
-                ' Only field 7 is kept, so a cell name containing a comma is cut at the comma.
                 .mudtMapInfo.CellMap(nLoopIdx1).strName = nLineWork(7)
             Next nLoopIdx1
         End With
@@ -2450,7 +2452,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' MemberwiseClone shares the list, CellMap and channel table with the original, so each is
-    ''' replaced. The list is cloned, cleared and refilled with deep copies of the DBs in the
+    ''' replaced; a work without cells has no CellMap to copy. The list is cloned, cleared and refilled with deep copies of the DBs in the
     ''' same order, which keeps it sorted by ID. Event subscribers are copied along with the
     ''' other fields.
     ''' </summary>
@@ -2465,7 +2467,9 @@ ErrorHandler:
             cloneObj.malPtnInfoDB.Add(clsPtnInfo.Clone())
         Next
 
-        cloneObj.mudtMapInfo.CellMap = DirectCast(mudtMapInfo.CellMap.Clone(), typCellPos())
+        If Not mudtMapInfo.CellMap Is Nothing Then
+            cloneObj.mudtMapInfo.CellMap = DirectCast(mudtMapInfo.CellMap.Clone(), typCellPos())
+        End If
         cloneObj.mnPtnInfoDBID = DirectCast(mnPtnInfoDBID.Clone(), Short())
 
         Return cloneObj

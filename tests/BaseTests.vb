@@ -32,6 +32,12 @@ Public Class BaseTests
 
         Assert.True(read.ReadFrom(TestFiles.Reader(strText), 1009))
         Assert.Equal("", read.IniRcpName)
+
+        ' Commas and quotes in a field come back whole.
+        hdr.WorkName = "W,1"
+        hdr.WorkRemark = "a ""b"", c"
+        Assert.True(read.ReadFrom(TestFiles.Reader(TestFiles.Write(Function(sw) hdr.WriteTo(sw))), 1026))
+        Assert.Equal({"W,1", "a ""b"", c", "INI"}, {read.WorkName, read.WorkRemark, read.IniRcpName})
     End Sub
 
     <Fact>

@@ -160,6 +160,10 @@ Public Class JudgmentStepTests
         Assert.False(read.DelItem(2, 5))
         Assert.Equal(1, read.Count)
         Assert.Equal(1S, read.SensorNo(0, 0))
+        ' A first sensor raised past the second keeps the pair findable.
+        read.SensorNo(0, 0) = 12
+        Assert.False(read.AddNewItem(True, 9, 12))
+        Assert.True(read.DelItem(12, 9))
     End Sub
 
     <Fact>

@@ -144,7 +144,7 @@ Public Class JudgmentTests
         ngp.ModifyNoOfCells(12)
         Assert.Equal({500, 0}, {ngp.StartOffset(2, 1), ngp.StartOffset(11, 0)})
         ngp.StartOffset(11, 1) = 700
-        ngp.AddPDSType(1, "A", 2)
+        ngp.AddPDSType(1, "A,1", 2)
         ngp.MaskON(New clsNGPos.clsPDSMask(10, 20))
 
         Dim strText As String = TestFiles.Write(Function(sw) ngp.WriteTo(sw))
@@ -157,6 +157,7 @@ Public Class JudgmentTests
             Assert.True(.MvAvUsed)
         End With
         Assert.Equal({0, 1}, read.PDSTypeIDList)
+        Assert.Equal("A,1", read.PDSTypeNameByID(1))
         Assert.Equal({"10-20"}, Ranges(read))
         Assert.Equal(strText, TestFiles.Write(Function(sw) read.WriteTo(sw)))
     End Sub

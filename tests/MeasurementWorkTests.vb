@@ -82,7 +82,7 @@ Public Class MeasurementWorkTests
         w.GlassColmns = 3
         w.CellRect(1) = New Drawing.Rectangle(10, 20, 300, 400)
         w.CellRowIdx(1) = 1
-        w.CellName(2) = "C"
+        w.CellName(2) = "C,1"
         Dim nID As Integer = w.AddPtnInfoDB()
         Dim nIdx As Integer = w.PtnInfoIdxByID(nID)
         w.GetDBByIdx(nIdx).AddPtnBlk()
@@ -97,7 +97,7 @@ Public Class MeasurementWorkTests
         Assert.Equal(strText, TestFiles.Write(Function(sw) r.WriteTo(sw)))
         Assert.Equal(clsWork.enu1stLineDir.plusy, r.ExaminingLineDir)
         Assert.Equal(New Drawing.Rectangle(10, 20, 300, 400), r.CellRect(1))
-        Assert.Equal("C", r.CellName(2))
+        Assert.Equal("C,1", r.CellName(2))
         Assert.Equal({0.0, 2.5, 5.0, 7.5, 10.0}, r.LinePosByAD(9))
         Assert.Equal({7, 8, 9, 10, 11}, r.GlbLineNoByAD(9))
         Assert.Equal(3, r.NoOfCrosLines)

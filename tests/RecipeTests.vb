@@ -79,6 +79,16 @@ Public Class RecipeTests
         Assert.False(rd.ReadFromFile(strShort))
         Assert.Equal({"cannot", "read False"}, events)
         Assert.Equal(strAgain, rd.CurrentPath)
+
+        ' Under a culture with a decimal comma the fractions come back.
+        r.Judgment.ElimSameTime.RateOfTh = 0.25F
+        r.Judgment.ElimStep.Thresh = 0.5F
+        r.Judgment.Normalize.StdVoltage(0, 0) = 1.5F
+        TestFiles.UnderCommaCulture(Sub()
+                                        Assert.True(r.WriteToFile(strFile))
+                                        Assert.True(rd.ReadFromFile(strFile))
+                                    End Sub)
+        Assert.Equal({0.25F, 0.5F, 1.5F, 4.5F}, {rd.Judgment.ElimSameTime.RateOfTh, rd.Judgment.ElimStep.Thresh, rd.Judgment.Normalize.StdVoltage(0, 0), rd.CalcThSts.Sigma})
     End Sub
 
     <Fact>
@@ -229,6 +239,8 @@ Public Class RecipeTests
         Assert.Equal({"", "2", "1"}, {r.Header.WorkRemark, CStr(r.Scan.NoOfScans), CStr(r.Measurement.EncoderResolution(0))})
         Assert.Same(c.Work, c.Judgment.Work)
         Assert.NotSame(r.Work, c.Work)
+        Dim n As New clsRecipe(TestFiles.Dir, TestFiles.LogPath)
+        Assert.NotSame(n.Work, n.Clone().Work)      ' a work without cells
 
         r.CloseRecipe()
         Assert.False(r.Valid)

@@ -48,6 +48,17 @@ Public Class TestFiles
         Return tfp
     End Function
 
+    ' Runs act under a culture whose decimal separator is a comma.
+    Public Shared Sub UnderCommaCulture(ByVal act As Action)
+        Dim ci As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            act()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ci
+        End Try
+    End Sub
+
     Public Shared Sub MakeNew(ByVal part As clsRecipeBase)
         part.MakeNewRecipe("WORK1", 2, 1, 2, 10, 2, 1.0, 1.0)
     End Sub
