@@ -648,10 +648,9 @@ EH:
             End With
         Next
 
-        ' Sensor names are 6 rows of 64. The row is split on commas, so a name must not contain a
-        ' comma or the later names would shift.
+        ' Sensor names are 6 rows of 64, a name with a comma or a quote in quotes.
         For i = 0 To 5
-            strBuf = Split(tfp.ReadLine, ",")
+            strBuf = clsHeader.SplitFields(tfp.ReadLine)
             For j = 0 To 63
                 mstrSensorName(i * 64 + j) = strBuf(j + 1)
             Next
@@ -836,7 +835,7 @@ EH:
             strBuf.Clear()
             strBuf.Append(String.Format("SenName{0},", i))
             For j = 0 To 63
-                strBuf.Append(mstrSensorName(i * 64 + j))
+                strBuf.Append(clsHeader.Quote(mstrSensorName(i * 64 + j)))
                 strBuf.Append(",")
             Next
             strBuf.Remove(strBuf.Length - 1, 1)

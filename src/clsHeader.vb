@@ -102,12 +102,7 @@ HandleErr:
         tfp.ReadLine()
 
         ' Fields are separated by commas; WriteTo quotes a field that holds a comma or a quote.
-        Using oParser As New FileIO.TextFieldParser(New IO.StringReader(tfp.ReadLine))
-            oParser.SetDelimiters(",")
-            oParser.HasFieldsEnclosedInQuotes = True
-            oParser.TrimWhiteSpace = False
-            sLines = oParser.ReadFields()
-        End Using
+        sLines = SplitFields(tfp.ReadLine)
 
         mudtHeader.strWorkName = sLines(0)
         mudtHeader.strWorkRemark = sLines(1)
@@ -153,10 +148,20 @@ HandleErr:
     End Function
 
     ' A field that holds a comma or a quote goes in quotes, its quotes doubled; others stay as
-    ' they are.
-    Private Shared Function Quote(ByVal strField As String) As String
+    ' they are. SplitFields reads them back.
+    Friend Shared Function Quote(ByVal strField As String) As String
         If InStr(strField, ",") = 0 AndAlso InStr(strField, """") = 0 Then Return strField
         Return """" & Replace(strField, """", """""") & """"
+    End Function
+
+    ' Splits a comma line whose fields Quote wrote.
+    Friend Shared Function SplitFields(ByVal strLine As String) As String()
+        Using oParser As New FileIO.TextFieldParser(New IO.StringReader(strLine))
+            oParser.SetDelimiters(",")
+            oParser.HasFieldsEnclosedInQuotes = True
+            oParser.TrimWhiteSpace = False
+            Return oParser.ReadFields()
+        End Using
     End Function
 
     'コピー

@@ -675,9 +675,10 @@ ErrExit:
             Exit Sub
         End If
         Dim nSrcNoOfLines As Integer = refSrc.NoOfLines
-        Dim nHLenByNoOfAngle As Integer = CInt(nSrcNoOfLines / 2)
+        Dim nHLenByNoOfAngle As Integer = nSrcNoOfLines \ 2
         Dim nNoOfAngleLast As Integer = nNoOfAGLE
-        Dim nLimit As Integer = CInt(IIf(nHLenByNoOfAngle < (nNoOfAngleLast / 2), nHLenByNoOfAngle, (nNoOfAngleLast / 2)))
+        ' Each side takes half the lines, the middle one of an odd count included.
+        Dim nLimit As Integer = Math.Min((nSrcNoOfLines + 1) \ 2, (nNoOfAngleLast + 1) \ 2)
         For nThIdx As Integer = 0 To UBound(mfUpwardTh)
             Dim fUp0 As Single, fDwn0 As Single
             Dim i As Integer

@@ -29,7 +29,7 @@ Public Class MeasurementWorkTests
         m.FGInvON(7, 79) = True
         m.FGPlsON(7, 79) = True
         m.FGPlsPhase(7, 79) = 90
-        m.SensorName(383) = "S384"
+        m.SensorName(383) = "S,384"
         m.FGchsAAD = 2
         m.FGChOfADCh(1, 200) = 5
         m.Bias(5) = 1.25F
@@ -47,7 +47,7 @@ Public Class MeasurementWorkTests
         Assert.Equal({True, True, True}, {r.FGON(7, 79), r.FGInvON(7, 79), r.FGPlsON(7, 79)})
         Assert.Equal(0.025F, r.FGVolt(7, 79))
         Assert.Equal({70S, 90S}, {r.FGInvVolt(7, 79), r.FGPlsPhase(7, 79)})
-        Assert.Equal("384:S384", r.SensorNameWithNo(383))
+        Assert.Equal("384:S,384", r.SensorNameWithNo(383))
         Assert.Equal({2S, 5S}, {r.FGchsAAD, r.FGChOfADCh(1, 200)})
         Assert.Equal({1.25F, 1.5F, 0.2F}, {r.Bias(5), r(0), r(1)})
         Assert.True(r.ADLenDetUse)
