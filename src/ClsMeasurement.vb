@@ -9,7 +9,7 @@ Partial Public Class clsMeasurement
     Private Const cMaxADChs As Integer = 384
     Private Const cMaxChs As Integer = 12
     Private Const cMaxChs32 As Integer = 32
-    Private Const cMaxFeeedingADSets As Integer = 2
+    Private Const cMaxFeedingADSets As Integer = 2
     ' Read length used while the read-length detection is off.
     Private Const cOptDist As Integer = 10000
 
@@ -920,7 +920,7 @@ EH:
         ' These arrays are sized here. The measurement structures of the 8 controllers are sized
         ' by their Initialize methods, which OnNew calls.
         mstrSensorName = New String((cMaxChs * cMaxChs32) - 1) {}
-        ReDim mnFGCh(cMaxFeeedingADSets - 1, cMaxADChs - 1)
+        ReDim mnFGCh(cMaxFeedingADSets - 1, cMaxADChs - 1)
         ReDim mfBias(cMaxADChs - 1)
         ReDim mudtMeasurementDB(7)
         OnNew()
