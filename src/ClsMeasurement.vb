@@ -688,7 +688,7 @@ EH:
                 Next
             Next
         Else
-            For i = 0 To 383
+            For i = 0 To cMaxADChs - 1
                 mfBias(i) = 0
             Next
         End If
