@@ -907,7 +907,7 @@ EH:
         Next
         Copy.mstrSensorName = CType(mstrSensorName.Clone, String())
         Copy.mnFGCh = CType(mnFGCh.Clone, Short(,))
-        copy.mfBias = CType(mfBias.Clone, single())
+        Copy.mfBias = CType(mfBias.Clone, Single())
         ' MemberwiseClone copies mudtMsr by value but shares its nVoltLowLimit array, so the array
         ' is replaced with a copy. mudtADLenDetermin holds no array and needs no extra step.
         Copy.mudtMsr.nVoltLowLimit = CType(mudtMsr.nVoltLowLimit.Clone, Short())
