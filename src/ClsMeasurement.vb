@@ -98,11 +98,11 @@ Partial Public Class clsMeasurement
     ''' </summary>
     Default Public Property VoltLowLimit(ByVal nIdx As Integer) As Single
         Get
-            Dim nRet As Single = 0
-            If mbValid = False Then Return nRet
+            Dim fRet As Single = 0
+            If mbValid = False Then Return fRet
             ' Stored as a Short in thousandths, so 1.5 becomes 1500. Only indexes 0 and 1 exist.
-            nRet = mudtMsr.nVoltLowLimit(nIdx) / 1000
-            Return nRet
+            fRet = mudtMsr.nVoltLowLimit(nIdx) / 1000
+            Return fRet
         End Get
         Set(ByVal value As Single)
             If mbValid = False Then Exit Property
@@ -278,13 +278,13 @@ Partial Public Class clsMeasurement
 
     Public Property FGVolt(ByVal nCtrl As Short, ByVal nFGCh As Short) As Single
         Get
-            Dim nRet As Single = 0.025
-            If Not (mbValid) Then Return nRet
-            If nCtrl < 0 OrElse 8 <= nCtrl Then Return nRet
-            If nFGCh < 0 OrElse 80 <= nFGCh Then Return nRet
+            Dim fRet As Single = 0.025
+            If Not (mbValid) Then Return fRet
+            If nCtrl < 0 OrElse 8 <= nCtrl Then Return fRet
+            If nFGCh < 0 OrElse 80 <= nFGCh Then Return fRet
             ' nAmpl is kept in thousandths, so 0.025 is stored as 25.
-            nRet = mudtMeasurementDB(nCtrl).udtFeedingCh(nFGCh).nAmpl / 1000
-            Return nRet
+            fRet = mudtMeasurementDB(nCtrl).udtFeedingCh(nFGCh).nAmpl / 1000
+            Return fRet
         End Get
         Set(ByVal Value As Single)
             If Not (mbValid) Then Exit Property
