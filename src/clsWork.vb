@@ -2004,7 +2004,7 @@ ErrorHandler:
 
         Dim nLoopIdx1 As Integer
         Dim nLoopIdx2 As Integer
-        Dim nPtnInfoIsURPos As Integer
+        Dim nNoOfPtnDBs As Integer
         Dim clsPtnInfo As clsPatternInfoDB
         Dim nLineWork() As String
 
@@ -2028,9 +2028,9 @@ ErrorHandler:
         menmCrossingLineDir = CType(CInt(nLineWork(1)), enu1stLineDir)
 
         nLineWork = Split(tfp.ReadLine(), ",")
-        nPtnInfoIsURPos = CInt(nLineWork(1))
+        nNoOfPtnDBs = CInt(nLineWork(1))
 
-        For nLoopIdx1 = 0 To nPtnInfoIsURPos - 1
+        For nLoopIdx1 = 0 To nNoOfPtnDBs - 1
             nLineWork = Split(tfp.ReadLine(), ",")
 
             clsPtnInfo = New clsPatternInfoDB(CInt(nLineWork(1)))
@@ -2133,7 +2133,7 @@ ErrorHandler:
         Dim sb As New System.Text.StringBuilder()
         Dim nLoopIdx1 As Integer
         Dim nLoopIdx2 As Integer
-        Dim nPtnInfoIsURPos As Integer
+        Dim nNoOfPtnDBs As Integer
         Dim clsPtnInfo As clsPatternInfoDB
 
         WriteTo = MyBase.WriteTo(sw)
@@ -2145,8 +2145,8 @@ ErrorHandler:
         sw.WriteLine("CrosLine,{0}", CInt(menmCrossingLineDir))
 
         sw.WriteLine("NoOfPtnDB,{0}", malPtnInfoDB.Count)
-        nPtnInfoIsURPos = malPtnInfoDB.Count
-        For nLoopIdx1 = 0 To nPtnInfoIsURPos - 1
+        nNoOfPtnDBs = malPtnInfoDB.Count
+        For nLoopIdx1 = 0 To nNoOfPtnDBs - 1
             clsPtnInfo = CType(malPtnInfoDB.Item(nLoopIdx1), clsPatternInfoDB)
             sw.WriteLine("ID,{0}", clsPtnInfo.ID)
             clsPtnInfo.WriteTo(sw)
