@@ -1340,10 +1340,10 @@ ErrorHandler:
                 If mbValid = False Then
                     Exit Property
                 End If
-                Dim nTmpIdx As Integer
-                nTmpIdx = .PtnInfoIdxByADCh(nADNo)
-                If 0 <= nTmpIdx AndAlso .malPtnInfoDB.Count > nTmpIdx Then
-                    GlbLineNoByAD = CType(.malPtnInfoDB.Item(nTmpIdx), clsPatternInfoDB).GlbLineNo
+                Dim nIdx As Integer
+                nIdx = .PtnInfoIdxByADCh(nADNo)
+                If 0 <= nIdx AndAlso .malPtnInfoDB.Count > nIdx Then
+                    GlbLineNoByAD = CType(.malPtnInfoDB.Item(nIdx), clsPatternInfoDB).GlbLineNo
                 Else
                     GlbLineNoByAD = Nothing
                 End If
@@ -1379,8 +1379,8 @@ ErrorHandler:
                     If mbValid = False Then
                         Exit Property
                     End If
-                    Dim nTmpIdx As Integer = PtnInfoIdxByADCh(nADNo)
-                    GlbLineNo2CellLineNoByAD = CType(.malPtnInfoDB.Item(nTmpIdx), clsPatternInfoDB).GlbLineNo2CellLineNo(nLineNo)
+                    Dim nIdx As Integer = PtnInfoIdxByADCh(nADNo)
+                    GlbLineNo2CellLineNoByAD = CType(.malPtnInfoDB.Item(nIdx), clsPatternInfoDB).GlbLineNo2CellLineNo(nLineNo)
                 End With
 
             Catch ex As Exception
@@ -1401,9 +1401,9 @@ ErrorHandler:
                 If mbValid = False Then
                     Exit Property
                 End If
-                Dim nTmpIdx As Integer = PtnInfoIdxByADCh(nADNo)
+                Dim nIdx As Integer = PtnInfoIdxByADCh(nADNo)
 
-                CellLineNo2GlbLineNoByAD = CType(.malPtnInfoDB.Item(nTmpIdx), clsPatternInfoDB).GlbLineNo(nLineNo)
+                CellLineNo2GlbLineNoByAD = CType(.malPtnInfoDB.Item(nIdx), clsPatternInfoDB).GlbLineNo(nLineNo)
             End With
         End Get
     End Property
@@ -1499,8 +1499,8 @@ ErrorHandler:
     Public ReadOnly Property InspLenByAD(ByVal nADNo As Integer) As Double
         Get
             With Me
-                Dim nTmpIdx As Integer = PtnInfoIdxByADCh(nADNo)
-                InspLenByAD = CType(.malPtnInfoDB.Item(nTmpIdx), clsPatternInfoDB).InspLen
+                Dim nIdx As Integer = PtnInfoIdxByADCh(nADNo)
+                InspLenByAD = CType(.malPtnInfoDB.Item(nIdx), clsPatternInfoDB).InspLen
             End With
         End Get
     End Property
@@ -1508,16 +1508,16 @@ ErrorHandler:
     Public ReadOnly Property CrosLen() As Double
         Get
             With Me
-                Dim nTmpIdx As Integer = PtnInfoIdxOfXLine
-                CrosLen = CType(.malPtnInfoDB.Item(nTmpIdx), clsPatternInfoDB).InspLen
+                Dim nIdx As Integer = PtnInfoIdxOfXLine
+                CrosLen = CType(.malPtnInfoDB.Item(nIdx), clsPatternInfoDB).InspLen
             End With
         End Get
     End Property
 
     Public ReadOnly Property NoOfCrosLines() As Integer
         Get
-            Dim nTmpIdx As Integer = PtnInfoIdxOfXLine
-            NoOfCrosLines = CType(malPtnInfoDB.Item(nTmpIdx), clsPatternInfoDB).NoOfLines
+            Dim nIdx As Integer = PtnInfoIdxOfXLine
+            NoOfCrosLines = CType(malPtnInfoDB.Item(nIdx), clsPatternInfoDB).NoOfLines
         End Get
     End Property
 
