@@ -272,15 +272,15 @@ Imports Foundation
             Set(ByVal Value As Integer)
                 If 0 <= nBlk AndAlso nBlk < nNoOfPtnBlks Then
                     With udtPtnBlk(nBlk)
-                        Dim nPchIdx, nTmp As Integer
-                        nTmp = .nNoOfPitchs
+                        Dim nPchIdx, nOldNoOfPitchs As Integer
+                        nOldNoOfPitchs = .nNoOfPitchs
                         .nNoOfPitchs = Value
                         ReDim Preserve .dPitch(Value - 1)
                         ReDim Preserve .nLineNoInterval(Value - 1)
                         ' Slots added by growing get interval 1 and pitch 0.0. Shrinking drops
                         ' the trailing pitches.
-                        If nTmp < .nNoOfPitchs Then
-                            For nPchIdx = nTmp To .nNoOfPitchs - 1
+                        If nOldNoOfPitchs < .nNoOfPitchs Then
+                            For nPchIdx = nOldNoOfPitchs To .nNoOfPitchs - 1
                                 .nLineNoInterval(nPchIdx) = 1
                             Next
                         End If
