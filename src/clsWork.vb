@@ -2077,14 +2077,14 @@ ErrorHandler:
         ' From version 1017 on, the table is 6 rows of 64 IDs, one per AD channel and 384 in
         ' all. Each row is led by a label field.
         If 1017 <= nVersion Then
-            Dim nPtnInfoDBID As Single
+            Dim fPtnInfoDBID As Single
             nADIdx = 0
             For nLoopIdx1 = 0 To 5
                 nLineWork = Split(tfp.ReadLine(), ",")
                 For nLoopIdx2 = 0 To 63
                     ' Each ID is read through Single and then narrowed by CShort.
-                    nPtnInfoDBID = CSng(nLineWork(nLoopIdx2 + 1))
-                    mnPtnInfoDBID(nADIdx) = CShort(nPtnInfoDBID)
+                    fPtnInfoDBID = CSng(nLineWork(nLoopIdx2 + 1))
+                    mnPtnInfoDBID(nADIdx) = CShort(fPtnInfoDBID)
                     nADIdx += 1
                 Next nLoopIdx2
             Next nLoopIdx1
