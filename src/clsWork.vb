@@ -482,7 +482,7 @@ ErrorHandler:
             Dim nAmari As Integer
             Dim nLine As Integer
             Dim nPatternStart As Integer
-            Dim nPitch As Integer
+            Dim nRept As Integer
             Dim nTotalLine As Integer
             Dim nPatternLen As Integer
 
@@ -502,9 +502,9 @@ ErrorHandler:
                     If nLineNo <= nPatternEnd Then
                         ' Guards \ and Mod against a block with no pitches.
                         If 0 < .nNoOfPitchs Then
-                            nPitch = (nLineNo - nPatternStart) \ .nNoOfPitchs
+                            nRept = (nLineNo - nPatternStart) \ .nNoOfPitchs
                             nAmari = (nLineNo - nPatternStart) Mod .nNoOfPitchs
-                            nLine += nPitch * nPatternLen
+                            nLine += nRept * nPatternLen
                             For nID = 0 To nAmari - 1
                                 nLine += .nLineNoInterval(nID)
                             Next nID
