@@ -386,7 +386,7 @@ ErrorHandler:
         Exit Sub
 
 ErrorHandler:
-        MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".Clear[" & Err.Number & "]" & Err.Description, "Error", 0)
+        MyMsgBox(LogPathAtNew, Me.GetType.ToString & ".Clear[" & Err.Number & "]" & Err.Description, "Error", MsgBoxStyle.OkOnly)
     End Sub
 
     Private Function _Clone() As Object Implements System.ICloneable.Clone
