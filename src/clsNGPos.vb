@@ -890,12 +890,12 @@ ErrorHandler:
     Public ReadOnly Property PDSMasksClone() As System.Collections.ArrayList
         Get
             ' Returns a new list of cloned masks. PDSMasks returns the live list.
-            Dim objType As clsPDSMask
+            Dim objMask As clsPDSMask
             Dim alWk As New ArrayList
             ' 新規アイテムの暫定追加
             alWk = ArrayList.Synchronized(alWk)
-            For Each objType In malPDSMask
-                alWk.Add(objType.Clone)
+            For Each objMask In malPDSMask
+                alWk.Add(objMask.Clone)
             Next
             Return alWk
         End Get
