@@ -297,7 +297,7 @@ ErrorHandler:
 
         Dim nI As Integer
         Dim nADC As Integer
-        Dim nS() As String
+        Dim strItem() As String
         Dim nJ As Integer
 
         ' The base class reads first, and the next line read here is taken as this section's
@@ -310,17 +310,17 @@ ErrorHandler:
         ' Six lines of 64 values cover channels 0 to 383. Field 0 of each line is its label,
         ' so values start at field 1. A line with fewer than 65 fields raises an error.
         For nI = 0 To 5
-            nS = Split(tfp.ReadLine, ",")
+            strItem = Split(tfp.ReadLine, ",")
             For nJ = 0 To 63
-                mudtDfrnc(nADC).bUsed = nS(nJ + 1)
+                mudtDfrnc(nADC).bUsed = strItem(nJ + 1)
                 nADC = nADC + 1
             Next nJ
         Next nI
         nADC = 0
         For nI = 0 To 5
-            nS = Split(tfp.ReadLine, ",")
+            strItem = Split(tfp.ReadLine, ",")
             For nJ = 0 To 63
-                mudtDfrnc(nADC).nNoOfTimes = nS(nJ + 1)
+                mudtDfrnc(nADC).nNoOfTimes = strItem(nJ + 1)
                 nADC = nADC + 1
             Next nJ
         Next nI
@@ -329,14 +329,14 @@ ErrorHandler:
         nADC = 0
         For nI = 0 To 5
             For nJ = 0 To 63
-                nS = Split(tfp.ReadLine, ",")
+                strItem = Split(tfp.ReadLine, ",")
                 With mudtDfrnc(nADC)
-                    .fSpan(0) = nS(1)
-                    .enmDegree(0) = nS(2)
-                    .fSpan(1) = nS(3)
-                    .enmDegree(1) = nS(4)
-                    .fSpan(2) = nS(5)
-                    .enmDegree(2) = nS(6)
+                    .fSpan(0) = strItem(1)
+                    .enmDegree(0) = strItem(2)
+                    .fSpan(1) = strItem(3)
+                    .enmDegree(1) = strItem(4)
+                    .fSpan(2) = strItem(5)
+                    .enmDegree(2) = strItem(6)
                 End With
                 nADC = nADC + 1
             Next
