@@ -305,18 +305,18 @@ ErrorHandler:
         ' only line order matters.
         For lADCh = 0 To UBound(mudtFilterParam, 1)
             For lIdx = 0 To UBound(mudtFilterParam, 2)
-                Dim nS() As String = Split(tfp.ReadLine, ",")
+                Dim strItem() As String = Split(tfp.ReadLine, ",")
                 With mudtFilterParam(lADCh, lIdx)
                     ' Values go straight into the structure, so the odd-length and NoOfPower
                     ' rounding done by the property setters is not applied to loaded values.
-                    .enmFilter = nS(1)
-                    .lFilterLen = nS(2)
-                    .lCutOffT = nS(3)
-                    .lLowerPassT = nS(4)
-                    .lUpperPassT = nS(5)
-                    .enmWindow = nS(6)
-                    .lNoOfMCIC = nS(7)
-                    .lNoOfPoint = nS(8)
+                    .enmFilter = strItem(1)
+                    .lFilterLen = strItem(2)
+                    .lCutOffT = strItem(3)
+                    .lLowerPassT = strItem(4)
+                    .lUpperPassT = strItem(5)
+                    .enmWindow = strItem(6)
+                    .lNoOfMCIC = strItem(7)
+                    .lNoOfPoint = strItem(8)
                 End With
             Next
         Next
