@@ -1301,7 +1301,7 @@ ErrorHandler:
         Dim nNgDbIdx As Integer
         Dim nPDSTypeIdx As Integer
         Dim nMskIdx As Integer
-        Dim nCells As Integer
+        Dim nLine As Integer
         Dim nElem As Integer
         Dim nCell As Integer
         Dim i As Integer
@@ -1343,7 +1343,7 @@ ErrorHandler:
         nCell = 0
         ' Mirrors the layout ReadFrom expects: ten cells per line, then a last line only when
         ' the cell count is not a multiple of ten.
-        For nCells = 0 To nElem \ 10 - 1
+        For nLine = 0 To nElem \ 10 - 1
             sb.Clear()
             For i = 0 To 9
                 sb.Append(mnStartOffset(0, nCell))
