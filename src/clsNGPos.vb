@@ -683,14 +683,14 @@ ErrorHandler:
         Get
             ' Returns the first matching slot among the first mnNoOfPosDB, or -1.
             Dim nIdx As Integer
-            Dim nID As Short = -1
+            Dim nFoundIdx As Short = -1
             For nIdx = 0 To mnNoOfPosDB - 1
                 If mobjNGPosDB(nIdx).SenNo = nSenNo Then
-                    nID = nIdx
+                    nFoundIdx = nIdx
                     Exit For
                 End If
             Next
-            Return nID
+            Return nFoundIdx
         End Get
     End Property
 
