@@ -987,15 +987,15 @@ ErrorHandler:
     Public Sub SetUseOfADCh(ByRef objScan As clsScan)
         Const sFn As String = "SetUseOfADCh"
         Dim nADCh As Integer
-        Dim pg As Short
-        Dim sn As Short
+        Dim nScanNo As Short
+        Dim nChannelNo As Short
 
         On Error GoTo ErrorHandler
 
         For nADCh = 0 To UBound(mudtJdgDB)
-            ' pg and sn receive output from the check but are not used afterwards. nADCh never
+            ' nScanNo and nChannelNo receive output from the check but are not used afterwards. nADCh never
             ' goes above 383, so CShort cannot overflow.
-            If objScan.CheckIfScanSen(CShort(nADCh), pg, sn) = False Then
+            If objScan.CheckIfScanSen(CShort(nADCh), nScanNo, nChannelNo) = False Then
                 'This ADCh is not used at least in the
                 'scan pattern. Obviously, this should not be used
                 'in judgment.
