@@ -22,7 +22,7 @@ Public Class clsMvDev
     ''' Fixed at 384 entries (indices 0 to 383), which ReadFrom and WriteTo treat as 6 lines of 64
     ''' channels each.
     ''' </summary>
-    Private mudtMvDev(383) As typMvDev
+    Private mudtMvDev(Environment.clsEnvVars.cnADChsMax - 1) As typMvDev
 
     ''' <summary>
     ''' Channel index must be 0 to 383. While mbValid is False, reads return the Clear defaults and
