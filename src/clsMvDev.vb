@@ -261,7 +261,7 @@ ErrHndl:
         clsUtility.MyMsgBox(LogPathAtNew, Me.GetType().ToString & ".WriteTo[" & Err.Number & "]" & Err.Description, My.Application.Info.Title, MsgBoxStyle.OkOnly)
     End Function
 
-    Private Function Clone1() As Object Implements System.ICloneable.Clone
+    Private Function ICloneable_Clone() As Object Implements System.ICloneable.Clone
         Return Clone()
     End Function
 
