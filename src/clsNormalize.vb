@@ -185,7 +185,7 @@ ErrorHandle:
     '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
 #Region " ICloneable Members "
-    Private Function Covariant_Clone() As Object Implements System.ICloneable.Clone
+    Private Function ICloneable_Clone() As Object Implements System.ICloneable.Clone
         Return Clone()
     End Function
     Public Overloads Function Clone() As clsNormalize
