@@ -165,8 +165,8 @@ ErrHndl:
                 k += 1
             Next
         Next
-        ' Versions from 1006 up to &H3FF minus 1 carry only the Used and span blocks.
-        If &H3FF <= nVersion Then
+        ' Versions from 1006 up to 1022 carry only the Used and span blocks.
+        If 1023 <= nVersion Then
             '--- Parameter Acquisition Method ---
             k = 0
             For i = 0 To 5
@@ -199,7 +199,7 @@ ErrHndl:
         Dim sb As New StringBuilder()
         WriteTo = MyBase.WriteTo(sw)
         ' All four blocks are always written, but ReadFrom reads the last two only when nVersion
-        ' is at least &H3FF.
+        ' is at least 1023.
         sw.WriteLine("=MvDev=")
         '--- Used ---
         k = 0
