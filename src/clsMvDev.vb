@@ -156,7 +156,7 @@ ErrHndl:
                 k += 1
             Next
         Next
-        '--- Device Span ---
+        '--- Deviation Span ---
         k = 0
         For i = 0 To 5
             strV = Split(tfp.ReadLine(), ",")
@@ -215,7 +215,7 @@ ErrHndl:
             sb.Remove(sb.Length - 1, 1)
             sw.WriteLine(sb.ToString)
         Next
-        '--- Device Span ---
+        '--- Deviation Span ---
         k = 0
         For i = 0 To 5
             sb.Clear()
