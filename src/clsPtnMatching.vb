@@ -194,7 +194,7 @@ Partial Public Class clsPtnMatching
                 AppliedAD = mudtTplt(nIdx).bUsed
             End Get
             Set(ByVal value As Boolean)
-                mudtTplt(nIdx).bUsed = CBool(value)
+                mudtTplt(nIdx).bUsed = value
             End Set
         End Property
 
@@ -540,7 +540,7 @@ Partial Public Class clsPtnMatching
                 ' Full rows hold 100 samples each while the row count uses cItems, so the two
                 ' must stay equal; the rest goes on a last, shorter row. Example with 100 per
                 ' row: 250 samples give two full rows and one of 50.
-                For nIdx = 0 To CInt(mfSignal.Length \ cItems) - 1
+                For nIdx = 0 To mfSignal.Length \ cItems - 1
                     sb.Clear()
                     For nIdxItems = 0 To 99
                         sb.Append(mfSignal(nPos).ToString)
