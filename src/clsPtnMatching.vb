@@ -71,7 +71,7 @@ Partial Public Class clsPtnMatching
         ''' 384 channel entries, stored in files as six rows of 64 (6 x 64 = 384); every reader
         ''' and writer here assumes that split.
         ''' </summary>
-        Private mudtTplt(383) As typTplt
+        Private mudtTplt(Environment.clsEnvVars.cnADChsMax - 1) As typTplt
         Private menmOpe As enuOpe
         Private mnInterval As Short
         Private mbRvsMatching As Boolean
