@@ -458,14 +458,14 @@ Partial Public Class clsPtnMatching
 
         Friend Function CompareTo(ByVal obj As Object) As Integer Implements IComparable.CompareTo
             Dim objTmplt As clsTemplate
-            Dim nIdx As Integer
+            Dim nResult As Integer
             objTmplt = CType(obj, clsTemplate)
 
             ' Orders by name; AddTemplate's binary search relies on this order. obj must be a
             ' clsTemplate.
-            nIdx = mstrName.CompareTo(objTmplt.Name)
+            nResult = mstrName.CompareTo(objTmplt.Name)
 
-            Return nIdx
+            Return nResult
 
         End Function
 
