@@ -724,14 +724,14 @@ ErrHandler:
             ' StdDev 2, fDev 4: sample 12 becomes (12 - 10) x 2 + 10 = 14. Needs a nonzero
             ' StdDev, which takes two or more differing samples.
             On Error GoTo ErrHandler
-            Dim fRate As Double
-            Dim fAverage As Double
+            Dim dRate As Double
+            Dim dAverage As Double
             Dim nIdx As Integer
 
             ' Avrg and StdDev come from the last CalcSigma, so they must match the current
             ' samples.
-            fRate = CDbl(fDev) / mfStdDev
-            fAverage = mfAvrg
+            dRate = CDbl(fDev) / mfStdDev
+            dAverage = mfAvrg
 
             If Not (IsSignalValid) Then Exit Sub
 
@@ -739,7 +739,7 @@ ErrHandler:
             mstkPrevSignal.Push(mfSignal.Clone)
 
             For nIdx = 0 To UBound(mfSignal)
-                mfSignal(nIdx) = CSng((mfSignal(nIdx) - fAverage) * fRate + fAverage)
+                mfSignal(nIdx) = CSng((mfSignal(nIdx) - dAverage) * dRate + dAverage)
             Next
 
             CalcSigma()
