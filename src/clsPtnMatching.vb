@@ -752,18 +752,18 @@ ErrHandler:
             ' Moves every sample by the difference between the new and the current average.
             ' Example: average 10, fAvrg 15: sample 12 becomes 17.
             On Error GoTo ErrHandler
-            Dim fCurAve As Double
-            Dim fNewAve As Double
+            Dim dCurAve As Double
+            Dim dNewAve As Double
             Dim nIdx As Integer
-            fCurAve = mfAvrg
-            fNewAve = fAvrg
+            dCurAve = mfAvrg
+            dNewAve = fAvrg
 
             If Not (IsSignalValid) Then Exit Sub
 
             mstkPrevSignal.Push(mfSignal.Clone)
 
             For nIdx = 0 To UBound(mfSignal)
-                mfSignal(nIdx) = CSng(mfSignal(nIdx) - fCurAve + fNewAve)
+                mfSignal(nIdx) = CSng(mfSignal(nIdx) - dCurAve + dNewAve)
             Next
 
             Call CalcSigma()
