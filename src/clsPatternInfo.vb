@@ -278,11 +278,10 @@ ErrorHandler:
 
         '// ThreshType
         nCh = 0
-        ' These limits must stay equal to CN_ROW_NUM and CN_COL_NUM, or ReadFrom goes out of step.
-        For r = 0 To 5
+        For r = 0 To CN_ROW_NUM - 1
             sb.Clear()
             sb.Append(String.Format("ThType{0},", r))
-            For c = 0 To 63
+            For c = 0 To CN_COL_NUM - 1
                 sb.Append(mudtPtnDB(nCh).enmThType)
                 sb.Append(",")
                 nCh += 1
