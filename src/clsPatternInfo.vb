@@ -375,7 +375,7 @@ ErrorHandler:
         Dim alDat As ArrayList
         Dim objComparer As New clsPattern.clsSortByCellNo
         Dim nIndex As Integer
-        Dim objPtn2d As clsPattern
+        Dim objPtnNext As clsPattern
 
         ' Sorts a copy by cell so that the main list keeps the order its BinarySearch calls depend
         ' on. Every call copies and sorts the whole list.
@@ -394,8 +394,8 @@ ErrorHandler:
             nIndex = Not nIndex
             ' Without an exact match, the next entry is taken only if it belongs to the same cell.
             If nIndex < alDat.Count Then
-                objPtn2d = alDat(nIndex)
-                If objPtn2d.CellNo = nCellNo Then GetItemByCell = objPtn2d
+                objPtnNext = alDat(nIndex)
+                If objPtnNext.CellNo = nCellNo Then GetItemByCell = objPtnNext
             End If
 
         End If
