@@ -451,17 +451,14 @@ ErrorHandler:
 
         Dim alData As New ArrayList(383616)
         Dim objPtnR As clsPattern
-        Dim objPtnL As clsPattern
 
         ' Wrapped the same way as in OnNew. Filtering keeps the source order, so the list stays
         ' sorted.
         alData = ArrayList.Synchronized(alData)
         For Each objPtnR In malPatternDB
-            objPtnL = objPtnR
-            If objScan.ExistCombination(objPtnL.CellNo, objPtnL.ADChNo, nDummy) = True Then
+            If objScan.ExistCombination(objPtnR.CellNo, objPtnR.ADChNo, nDummy) = True Then
                 alData.Add(objPtnR)
             End If
-            objPtnL = Nothing
         Next
 
         malPatternDB.Clear()
