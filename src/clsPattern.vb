@@ -1286,10 +1286,10 @@ ErrExit:
         '--- Error Handling -----------------------------------------------
         On Error GoTo ErrExit
         '------------------------------------------------------------------
-        Dim i As Integer, nNoOfAngle As Integer, nNoOfLine5by6 As Integer
+        Dim i As Integer, nNoOfAngle As Integer, nNoOfLine4by5 As Integer
         Dim dMaskLenRange As Double, dLongLen As Double
         nNoOfAngle = Me.NoOfLines
-        nNoOfLine5by6 = CInt(nNoOfAngle * 4 / 5)
+        nNoOfLine4by5 = CInt(nNoOfAngle * 4 / 5)
         dLongLen = mdxH(UBound(mdxH))        '最終ラインの位置
 
         If bCalcMask Then
@@ -1297,14 +1297,14 @@ ErrExit:
             ' This only ever adds 3 (Mask plus NotATC) and never clears bits. The overlapping
             ' lines and any earlier mask therefore survive, and the order of the two sides does
             ' not matter.
-            For i = 0 To nNoOfLine5by6 - 1
+            For i = 0 To nNoOfLine4by5 - 1
                 If mdxH(i) < dMaskLenRange Then
                     mbitData(i) = 3
                 End If
             Next i
 
             dMaskLenRange = nMaskLen(1) + nLastSideMask
-            For i = nNoOfAngle - 1 To nNoOfAngle - nNoOfLine5by6 Step -1
+            For i = nNoOfAngle - 1 To nNoOfAngle - nNoOfLine4by5 Step -1
                 If dLongLen - mdxH(i) < dMaskLenRange Then
                     mbitData(i) = 3
                 End If
