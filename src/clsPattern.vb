@@ -1146,22 +1146,22 @@ ErrExit:
         '--- Error Handling -----------------------------------------------
         On Error GoTo ErrExit
         '------------------------------------------------------------------
-        Dim nTmpPTN As Integer, i As Integer
+        Dim nOldNoOfLines As Integer, i As Integer
         Dim nNewNoOfLines As Integer        '新ANGLE数
 
         nNewNoOfLines = mrefWork.NoOfLinesByAD(nADChNo)
-        nTmpPTN = mbitData.Length
+        nOldNoOfLines = mbitData.Length
         ' Resizing works on the tail only. Growing appends default lines after the old last line,
         ' and shrinking drops the last lines. The second side's data therefore does not stay at
         ' the end, unlike in ImportDataSub.
-        If nTmpPTN < nNewNoOfLines Then
+        If nOldNoOfLines < nNewNoOfLines Then
             ReDim Preserve mbitData(nNewNoOfLines - 1)
             ReDim Preserve mfUpwardTh(0)(nNewNoOfLines - 1)
             ReDim Preserve mfDwnwardTh(0)(nNewNoOfLines - 1)
             ReDim Preserve mfUpwardTh(1)(nNewNoOfLines - 1)
             ReDim Preserve mfDwnwardTh(1)(nNewNoOfLines - 1)
             '増加したラインは未登録にする。
-            For i = nTmpPTN To nNewNoOfLines - 1
+            For i = nOldNoOfLines To nNewNoOfLines - 1
                 ' Added lines start with no bits and with the unregistered threshold.
                 mbitData(i) = (0)
                 mfDwnwardTh(0)(i) = cfDfltTh
@@ -1169,7 +1169,7 @@ ErrExit:
                 mfDwnwardTh(1)(i) = cfDfltTh
                 mfUpwardTh(1)(i) = cfDfltTh
             Next i
-        ElseIf nNewNoOfLines < nTmpPTN Then
+        ElseIf nNewNoOfLines < nOldNoOfLines Then
             '減少したとき対応
             ReDim Preserve mbitData(nNewNoOfLines - 1)
             ReDim Preserve mfUpwardTh(0)(nNewNoOfLines - 1)
@@ -1179,14 +1179,14 @@ ErrExit:
         End If
         '補正3がディムされているとき
         If 3 <= mfUpwardTh.Length Then
-            If nTmpPTN < nNewNoOfLines Then
+            If nOldNoOfLines < nNewNoOfLines Then
                 ReDim Preserve mfUpwardTh(2)(nNewNoOfLines - 1)
                 ReDim Preserve mfDwnwardTh(2)(nNewNoOfLines - 1)
-                For i = nTmpPTN To nNewNoOfLines - 1
+                For i = nOldNoOfLines To nNewNoOfLines - 1
                     mfDwnwardTh(2)(i) = cfDfltTh
                     mfUpwardTh(2)(i) = cfDfltTh
                 Next
-            ElseIf nNewNoOfLines < nTmpPTN Then
+            ElseIf nNewNoOfLines < nOldNoOfLines Then
                 ReDim Preserve mfUpwardTh(2)(nNewNoOfLines - 1)
                 ReDim Preserve mfDwnwardTh(2)(nNewNoOfLines - 1)
             End If
