@@ -1002,7 +1002,6 @@ ErrExit:
         '--- Error Handling -----------------------------------------------
         On Error GoTo ErrExit
         '------------------------------------------------------------------
-        Dim sbTmp As New StringBuilder
         'タイトルタグ、ADCH#,CELL,ANGLE本数の書き出し
         sw.WriteLine("=ADCh{0}-Cell{1}=", mnADChNo, mnCellNo)
         sw.WriteLine("{0},{1},{2}", mnADChNo, mnCellNo, mbitData.Length)
