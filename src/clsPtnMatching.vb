@@ -1491,7 +1491,6 @@ ErrHandler:
         On Error GoTo ErrHandler
 
         Dim nIdx As Integer
-        Dim sb As New System.Text.StringBuilder
 
         WriteTo = MyBase.WriteTo(sw)
 
