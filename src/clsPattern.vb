@@ -1214,16 +1214,16 @@ ErrExit:
         '--- Error Handling -----------------------------------------------
         On Error GoTo ErrExit
         '------------------------------------------------------------------
-        Dim pattern As clsWork.clsPatternInfoDB
+        Dim objPtnInfo As clsWork.clsPatternInfoDB
         Dim nRtn As Integer
         '   該当するADのPTN情報を取得する
-        pattern = mrefWork.GetDBByAD(mnADChNo)
+        objPtnInfo = mrefWork.GetDBByAD(mnADChNo)
 
         '   最大のライン番号
-        Dim nMaxLines As Integer = pattern.GetNoOfPatterns - 1
+        Dim nMaxLines As Integer = objPtnInfo.GetNoOfPatterns - 1
 
         '   検査長に対する位置からライン番号を計算
-        nRtn = CInt(Math.Round(nMaxLines * dOffset / pattern.InspLen, MidpointRounding.AwayFromZero))
+        nRtn = CInt(Math.Round(nMaxLines * dOffset / objPtnInfo.InspLen, MidpointRounding.AwayFromZero))
 
         '   nMaxLinesを超えないように調整する
         If nMaxLines < nRtn Then
