@@ -660,7 +660,7 @@ ErrExit:
 
 #Region " プライベート プロシージャ"
     Private Sub ImportDataSub(ByRef refSrc As clsPattern, ByVal bCalcMask As Boolean, ByRef nMaskLen() As Integer)
-        Dim nNoOfAGLE As Integer
+        Dim nNoOfAngle As Integer
         '--- Error Handling -----------------------------------------------
         On Error GoTo ErrExit
         '------------------------------------------------------------------
@@ -668,15 +668,15 @@ ErrExit:
         'データの無い中央部分は元データの中央のスレッショルドで埋める。
         '再計算の場合は両端のマスクを位置情報から計算し直す。
         '------------------------------------------------------------
-        nNoOfAGLE = mrefWork.NoOfLinesByAD(mnADChNo)
+        nNoOfAngle = mrefWork.NoOfLinesByAD(mnADChNo)
         ' When the work reports no lines for this AD-ch#, the defaults from MakeNewRecipe are
         ' kept.
-        If nNoOfAGLE < 1 Then
+        If nNoOfAngle < 1 Then
             Exit Sub
         End If
         Dim nSrcNoOfLines As Integer = refSrc.NoOfLines
         Dim nHLenByNoOfAngle As Integer = nSrcNoOfLines \ 2
-        Dim nNoOfAngleLast As Integer = nNoOfAGLE
+        Dim nNoOfAngleLast As Integer = nNoOfAngle
         ' Each side takes half the lines, the middle one of an odd count included.
         Dim nLimit As Integer = Math.Min((nSrcNoOfLines + 1) \ 2, (nNoOfAngleLast + 1) \ 2)
         For nThIdx As Integer = 0 To UBound(mfUpwardTh)
