@@ -622,7 +622,7 @@ ErrExit:
     ''' </summary>
     Public Sub MakeNewRecipe(ByVal nADChNo As Short, ByVal nCellNo As Short, ByVal nNoOfLines As Integer)
         'ANGLE番号分メモリ確保
-        Dim nThIdx As Integer   'PTN情報のインデックス
+        Dim nPtnIdx As Integer   'PTN情報のインデックス
 
         mnADChNo = nADChNo
         mnCellNo = nCellNo
@@ -644,11 +644,11 @@ ErrExit:
         Next i
 
         'PTN行間位置
-        nThIdx = mrefWork.PtnInfoIdxByADCh(nADChNo)
-        If 0 <= nThIdx Then
+        nPtnIdx = mrefWork.PtnInfoIdxByADCh(nADChNo)
+        If 0 <= nPtnIdx Then
             ' Positions are copied from the work object so that later scaling does not alter its
             ' array. Without pattern info, every position is 0.
-            mdxH = CType(mrefWork.LinePos(nThIdx).Clone(), Double())   'ADCh⇒PtnInfo⇒リニアエンコーダー
+            mdxH = CType(mrefWork.LinePos(nPtnIdx).Clone(), Double())   'ADCh⇒PtnInfo⇒リニアエンコーダー
         Else
             ReDim mdxH(nNoOfLines - 1)
         End If
