@@ -628,7 +628,7 @@ Partial Public Class clsScan
 
             If nScan >= 0 AndAlso malScan.Count > nScan Then
                 objScanDB = CType(malScan(CInt(nScan)), clsScanDB)
-                objScanDB.RowNo(nChIdx) = CShort(Value)
+                objScanDB.RowNo(nChIdx) = Value
                 objScanDB = Nothing
 
                 'Modify status
@@ -677,7 +677,7 @@ Partial Public Class clsScan
             If nScan >= 0 AndAlso malScan.Count > nScan Then
                 objScanDB = CType(malScan(CInt(nScan)), clsScanDB)
                 ' Changing the count keeps the existing cell numbers, and extra slots read 0.
-                objScanDB.NoOfCells(nChIdx) = CShort(Value)
+                objScanDB.NoOfCells(nChIdx) = Value
                 objScanDB = Nothing
 
                 'Modify status
@@ -725,7 +725,7 @@ Partial Public Class clsScan
 
             If nScan >= 0 AndAlso malScan.Count > nScan Then
                 objScanDB = CType(malScan(CInt(nScan)), clsScanDB)
-                objScanDB.CellNo(nChIdx, nIdx) = CShort(Value)
+                objScanDB.CellNo(nChIdx, nIdx) = Value
                 objScanDB = Nothing
 
                 'Modify status
@@ -804,7 +804,7 @@ Partial Public Class clsScan
             If nScan >= 0 AndAlso malScan.Count > nScan Then
                 objScanDB = CType(malScan(CInt(nScan)), clsScanDB)
                 ' Changing the count keeps the existing sensor numbers, and extra slots read 0.
-                objScanDB.NoOfSensors(nChIdx) = CShort(Value)
+                objScanDB.NoOfSensors(nChIdx) = Value
                 objScanDB = Nothing
 
                 'Modify status
@@ -886,7 +886,7 @@ Partial Public Class clsScan
 
             If nScan >= 0 AndAlso malScan.Count > nScan Then
                 objScanDB = CType(malScan(CInt(nScan)), clsScanDB)
-                objScanDB.SensorNo(nChIdx, nIdx) = CShort(Value)
+                objScanDB.SensorNo(nChIdx, nIdx) = Value
                 objScanDB = Nothing
 
                 'Modify status
@@ -2420,7 +2420,7 @@ ErrorHandler:
             Set(ByVal Value As Short)
 
                 If nChIdx >= 0 AndAlso nNoOfChs > nChIdx Then
-                    udtChScanDB(nChIdx).nRowNo = CShort(Value)
+                    udtChScanDB(nChIdx).nRowNo = Value
                 End If
             End Set
 
@@ -2485,7 +2485,7 @@ ErrorHandler:
                 If nChIdx >= 0 AndAlso nNoOfChs > nChIdx Then
                     With udtChScanDB(nChIdx)
                         If .nNoOfCells > nIdx Then
-                            .nCellNo(nIdx) = CShort(Value)
+                            .nCellNo(nIdx) = Value
                         End If
                     End With
                 End If
