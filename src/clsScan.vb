@@ -1116,12 +1116,12 @@ Partial Public Class clsScan
 
         Get
             Dim objScanDB As clsScanDB
-            Dim objScanDB2 As clsScanDB
+            Dim objLastOSScan As clsScanDB
             Dim lIdx As Integer
 
             'Initialization
             objScanDB = Nothing
-            objScanDB2 = Nothing
+            objLastOSScan = Nothing
 
             For lIdx = malScan.Count - 1 To 0 Step -1
                 objScanDB = CType(malScan(lIdx), clsScanDB)
@@ -1130,14 +1130,14 @@ Partial Public Class clsScan
                         Case enuSensorType.OS, enuSensorType.ELF, enuSensorType.ELFCalib, enuSensorType.ELFCntct
                             ' Returns the stored scan itself, or Nothing when no OS-family scan
                             ' exists.
-                            objScanDB2 = CType(malScan(lIdx), clsScanDB)
+                            objLastOSScan = CType(malScan(lIdx), clsScanDB)
                             Exit For
                     End Select
                 End With
             Next
 
             'Return value
-            Return objScanDB2
+            Return objLastOSScan
         End Get
 
     End Property
