@@ -1473,7 +1473,7 @@ ErrorHandler:
 
 #Region "Get MultiScanNo"
     Public Function GetMultiScanNo(ByVal nScanIdx As Short, ByRef olMScanNo As Integer) As Boolean
-        Dim lMScanNo As Integer
+        Dim lNoOfScan As Integer
         Dim nMultiCnt As Integer
         Dim nCnt As Integer
 
@@ -1489,8 +1489,8 @@ ErrorHandler:
         While nCnt < nScanIdx
             ' The size comes from IsMultiScan at the group's first scan. The running sum is a list
             ' index only when each group occupies consecutive positions.
-            IsMultiScan(CShort(nMultiCnt), lMScanNo)
-            nMultiCnt += lMScanNo
+            IsMultiScan(CShort(nMultiCnt), lNoOfScan)
+            nMultiCnt += lNoOfScan
             nCnt += 1
         End While
         olMScanNo = nMultiCnt
