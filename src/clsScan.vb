@@ -1812,7 +1812,6 @@ ErrorHandler:
                                    ByRef nScanNo As Short, _
                                    ByRef nChannelNo As Short) As Boolean
         Dim nScanIdx As Short
-        Dim nSenIdx As Short
         Dim nCellIdx As Short
         Dim nChIdx As Short
         Dim nCellNo As Short
@@ -2002,7 +2001,6 @@ ErrorHandler:
                                       ByRef nScanNo As Short, _
                                       ByRef nChannelNo As Short) As Boolean
         Dim nScanIdx As Short
-        Dim nSenIdx As Short
         Dim nCellIdx As Short
         Dim nChIdx As Short
         Dim nCellNo As Short
@@ -2163,7 +2161,6 @@ ErrorHandler:
     Private Function CheckIfMenInDB(ByRef objScanDB As clsScanDB, _
                                     ByVal nTgMen As Short, _
                                     ByRef nChannelNo As Short) As Boolean
-        Dim nSenIdx As Short
         Dim nCellIdx As Short
         Dim nChIdx As Short
         Dim nCellNo As Short
