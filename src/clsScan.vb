@@ -2318,21 +2318,21 @@ ErrorHandler:
 
         Public Property ScanDir() As enuLineDir
             Get
-                Return nScanDir
+                Return enmScanDir
             End Get
 
             Set(ByVal value As enuLineDir)
-                nScanDir = value
+                enmScanDir = value
             End Set
         End Property
 
         Public Property AxisDir() As enuDir
             Get
-                Return nAxisDir
+                Return enmAxisDir
             End Get
 
             Set(ByVal value As enuDir)
-                nAxisDir = value
+                enmAxisDir = value
             End Set
         End Property
 
@@ -2655,8 +2655,8 @@ ErrorHandler:
         'Define channel array
         Private udtChScanDB() As typChScanDB
 
-        Private nScanDir As enuLineDir
-        Private nAxisDir As enuDir
+        Private enmScanDir As enuLineDir
+        Private enmAxisDir As enuDir
         Private nDistance As Integer
         Private nCtrlData As Short
         Private nNoOfChs As Short
