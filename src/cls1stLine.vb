@@ -112,8 +112,8 @@ Imports System.Drawing
                                 ' two cells goes to the record that comes first in sort order.
                                 If .Crrcted1stPos <= nWavePos AndAlso _
                                    nWavePos <= (.Crrcted1stPos + dLenByAD) Then '见つかる
-                                    Dim nCellMovedByWaveSpeed As Double '2011.10.15 double化に伴い変数の型をintからdoubleに変更する。
-                                    nCellMovedByWaveSpeed = (nWavePos - .Crrcted1stPos)
+                                    Dim dCellMovedByWaveSpeed As Double '2011.10.15 double化に伴い変数の型をintからdoubleに変更する。
+                                    dCellMovedByWaveSpeed = (nWavePos - .Crrcted1stPos)
 
                                     ' Maps the offset inside the cell to a line, with halves
                                     ' rounded away from zero. With 1001 lines, a length of 10000
@@ -121,7 +121,7 @@ Imports System.Drawing
                                     ' 10000) = 250.
                                     LineNoFromWavePos = _
                                             Math.Round(((mrefWork.NoOfLinesByAD(nADChNo) - 1) * _
-                                                        nCellMovedByWaveSpeed / dLenByAD), MidpointRounding.AwayFromZero)
+                                                        dCellMovedByWaveSpeed / dLenByAD), MidpointRounding.AwayFromZero)
 
                                     nCellNo = .CellNo
                                     bFound = True
@@ -131,11 +131,11 @@ Imports System.Drawing
                                 If (.Crrcted1stPos - dLenByAD) <= nWavePos AndAlso _
                                                                   nWavePos <= .Crrcted1stPos Then '见つかる
 
-                                    Dim nCellMovedByWaveSpeed As Double '2011.10.15 double化に伴い変数の型をintからdoubleに変更する。
-                                    nCellMovedByWaveSpeed = (.Crrcted1stPos - nWavePos)
+                                    Dim dCellMovedByWaveSpeed As Double '2011.10.15 double化に伴い変数の型をintからdoubleに変更する。
+                                    dCellMovedByWaveSpeed = (.Crrcted1stPos - nWavePos)
                                     LineNoFromWavePos = _
                                             Math.Round(((mrefWork.NoOfLinesByAD(nADChNo) - 1) * _
-                                                        nCellMovedByWaveSpeed / dLenByAD), MidpointRounding.AwayFromZero)
+                                                        dCellMovedByWaveSpeed / dLenByAD), MidpointRounding.AwayFromZero)
 
                                     nCellNo = .CellNo
                                     bFound = True
