@@ -257,11 +257,11 @@ ErrorExit:
                     '===2010.04.20
                     Dim nMagicNo As Integer = 30000 '2011.06.15
 
-                    Dim rcSen As Rectangle = mrefWork.CellRect(nCellNo)
+                    Dim rcCell As Rectangle = mrefWork.CellRect(nCellNo)
                     ' The default first line steps by the cell height plus 15000 for each cell
                     ' within its row. With a height of 2000, the third cell (index 2) starts at
                     ' 30000 + 17000 * 2 = 64000.
-                    nLine = (nMagicNo + (rcSen.Height + 15000) * (nCellNo Mod nCellsByRow)) * 1
+                    nLine = (nMagicNo + (rcCell.Height + 15000) * (nCellNo Mod nCellsByRow)) * 1
 
 
                     Dim o1stLineDB As New cls1stLineDB(0, nSensor, nCellNo, nLine)
