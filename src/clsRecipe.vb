@@ -245,7 +245,7 @@ ErrHnd:
                 ' one resolution step. Example: Distance 10000, resolution 1, scaler 4 gives
                 ' pitch 5 and 2000 samples. The division is integer, so any remainder is
                 ' dropped, and results of 0 or less become 1.
-                nSamCnt = CInt(mobjScan.Distance(nScan) \ (mobjMeasurement.EncoderResolution(nCtrl) * (mobjMeasurement.EncoderScaler(nCtrl) + 1)))
+                nSamCnt = mobjScan.Distance(nScan) \ (mobjMeasurement.EncoderResolution(nCtrl) * (mobjMeasurement.EncoderScaler(nCtrl) + 1))
                 If nSamCnt <= 0 Then
                     nSamCnt = 1
                 End If
@@ -270,7 +270,7 @@ ErrHnd:
 
             ' Rounds down to a multiple of 32, so 2000 becomes 1984. Counts under 32,
             ' including the fallback of 1, give 0.
-            nTotalLen = CInt((SamplingCounter(nScan) \ 32) * 32)
+            nTotalLen = (SamplingCounter(nScan) \ 32) * 32
 
             Return nTotalLen
 
