@@ -364,11 +364,11 @@ ErrHnd:
     ''' <returns>状態表示用</returns>
     Public Function UpdateOptimalBlkLen(ByVal refEnvVars As clsEnvVars) As Boolean
 
-        ' These are the candidate block lengths. The one closest to dNounData wins, and the
+        ' These are the candidate block lengths. The one closest to dNoOfData wins, and the
         ' strict < keeps the smaller candidate on a tie. Example: 5.5 picks 4 (distance 1.5
         ' against 2.5 for 8), and 3 picks 2.
         Dim uDataLen As Double() = {1, 2, 4, 8, 16}
-        Dim dNounData As Double
+        Dim dNoOfData As Double
         Dim dTmpDif As Double, dMinDif As Double
         Dim dPitch As Double
         Dim nTmpIdx As Integer = Nothing, nIdx As Integer
@@ -387,10 +387,10 @@ ErrHnd:
         For nCtrl = 0 To 7
             dPitch = objMs.EncoderResolution(nCtrl) * (objMs.EncoderScaler(nCtrl) + 1)
             ' データ長（ピクセル）
-            dNounData = cdCoef * refEnvVars.MPX * objMs.ADLenDetDist / dPitch
+            dNoOfData = cdCoef * refEnvVars.MPX * objMs.ADLenDetDist / dPitch
             dMinDif = 100
             For nIdx = 0 To UBound(uDataLen)
-                dTmpDif = System.Math.Abs(dNounData - uDataLen(nIdx))
+                dTmpDif = System.Math.Abs(dNoOfData - uDataLen(nIdx))
                 If dTmpDif < dMinDif Then
                     dMinDif = dTmpDif
                     nTmpIdx = nIdx
@@ -414,7 +414,7 @@ ErrHnd:
 
         ' Same selection as the all-controller overload, applied to one controller only.
         Dim uDataLen As Double() = {1, 2, 4, 8, 16}
-        Dim dNounData As Double
+        Dim dNoOfData As Double
         Dim dTmpDif As Double, dMinDif As Double
         Dim dPitch As Double
         Dim nTmpIdx As Integer = Nothing, nIdx As Integer
@@ -428,10 +428,10 @@ ErrHnd:
         objMs = mobjMeasurement
         dPitch = objMs.EncoderResolution(CShort(nCtrl)) * (objMs.EncoderScaler(CShort(nCtrl)) + 1)
         ' データ長（ピクセル）
-        dNounData = cdCoef * refEnvVars.MPX * objMs.ADLenDetDist / dPitch
+        dNoOfData = cdCoef * refEnvVars.MPX * objMs.ADLenDetDist / dPitch
         dMinDif = 100
         For nIdx = 0 To UBound(uDataLen)
-            dTmpDif = System.Math.Abs(dNounData - uDataLen(nIdx))
+            dTmpDif = System.Math.Abs(dNoOfData - uDataLen(nIdx))
             If dTmpDif < dMinDif Then
                 dMinDif = dTmpDif
                 nTmpIdx = nIdx
