@@ -24,7 +24,7 @@ Public Class clsCalcThSts
     ''' Initialize sets the defaults for a new recipe. The fallback values returned by the
     ''' getters (5.0, cLineRange, 3.0, cMagnification) must be kept in step with it.
     ''' </summary>
-    <Serializable()> Private Structure typCaltTh
+    <Serializable()> Private Structure typCalcTh
         Dim fSigma As Single
         Dim nLineRange As Integer
         Dim fMinThresh As Single
@@ -41,7 +41,7 @@ Public Class clsCalcThSts
 #End Region
 
 #Region "Member Varibale"
-    Private mudtCaclTh As typCaltTh
+    Private mudtCalcTh As typCalcTh
 #End Region
 
     Public Sub New(ByVal strAppPath As String, ByVal strLogPath As String)
@@ -58,12 +58,12 @@ Public Class clsCalcThSts
         Get
             Dim fReturn As Single = 5.0
             If mbValid = False Then Return fReturn
-            fReturn = mudtCaclTh.fSigma
+            fReturn = mudtCalcTh.fSigma
             Return fReturn
         End Get
         Set(ByVal value As Single)
             If mbValid = False Then Return
-            mudtCaclTh.fSigma = value
+            mudtCalcTh.fSigma = value
             mbModified = True
         End Set
     End Property
@@ -72,12 +72,12 @@ Public Class clsCalcThSts
         Get
             Dim nReturn As Integer = cLineRange
             If mbValid = False Then Return nReturn
-            nReturn = mudtCaclTh.nLineRange
+            nReturn = mudtCalcTh.nLineRange
             Return nReturn
         End Get
         Set(ByVal value As Integer)
             If mbValid = False Then Return
-            mudtCaclTh.nLineRange = value
+            mudtCalcTh.nLineRange = value
             mbModified = True
         End Set
     End Property
@@ -86,12 +86,12 @@ Public Class clsCalcThSts
         Get
             Dim fReturn As Single = 3.0
             If mbValid = False Then Return fReturn
-            fReturn = mudtCaclTh.fMinThresh
+            fReturn = mudtCalcTh.fMinThresh
             Return fReturn
         End Get
         Set(ByVal value As Single)
             If mbValid = False Then Return
-            mudtCaclTh.fMinThresh = value
+            mudtCalcTh.fMinThresh = value
             mbModified = True
         End Set
     End Property
@@ -100,12 +100,12 @@ Public Class clsCalcThSts
         Get
             Dim fReturn As Single = cMagnification
             If mbValid = False Then Return fReturn
-            fReturn = mudtCaclTh.fMagnification
+            fReturn = mudtCalcTh.fMagnification
             Return fReturn
         End Get
         Set(ByVal value As Single)
             If mbValid = False Then Return
-            mudtCaclTh.fMagnification = value
+            mudtCalcTh.fMagnification = value
             mbModified = True
         End Set
     End Property
@@ -115,12 +115,12 @@ Public Class clsCalcThSts
         Get
             Dim fPercent As Single = cMinRateOfMinTh
             If mbValid = False Then Return fPercent
-            fPercent = mudtCaclTh.fMinRateOfMinTh
+            fPercent = mudtCalcTh.fMinRateOfMinTh
             Return fPercent
         End Get
         Set(ByVal value As Single)
             If mbValid = False Then Return
-            mudtCaclTh.fMinRateOfMinTh = value
+            mudtCalcTh.fMinRateOfMinTh = value
             mbModified = True
         End Set
     End Property
@@ -132,7 +132,7 @@ Public Class clsCalcThSts
             If mbValid = False Then Return fRate
             ' The stored value is a percentage, so a stored 30 gives 0.3, the same as the
             ' fallback on the line above.
-            fRate = CSng(mudtCaclTh.fMinRateOfMinTh / 100.0)
+            fRate = CSng(mudtCalcTh.fMinRateOfMinTh / 100.0)
             Return fRate
         End Get
     End Property
@@ -146,7 +146,7 @@ Public Class clsCalcThSts
     Protected Overrides Sub OnNew()
         On Error GoTo ED
 
-        mudtCaclTh.Initialize()
+        mudtCalcTh.Initialize()
 
         Return
 ED:
@@ -165,7 +165,7 @@ ED:
         Dim bRet As Boolean = MyBase.ReadFrom(tfp, nVersion)
         ' Resets the structure first, so a file older than version 1003 keeps the defaults for
         ' every field.
-        mudtCaclTh.Initialize()
+        mudtCalcTh.Initialize()
 
         ' Files before version 1003 have no section for this class. Nothing is read from tfp
         ' for them, so the following sections stay aligned.
@@ -174,16 +174,16 @@ ED:
             ' Skips the "=CalcThStatistically=" header line.
             tfp.ReadLine()
             sBuf = Split(tfp.ReadLine, ",")
-            mudtCaclTh.fSigma = CSng(sBuf(0))
-            mudtCaclTh.nLineRange = CInt(sBuf(1))
-            mudtCaclTh.fMinThresh = CSng(sBuf(2))
-            mudtCaclTh.fMagnification = CSng(sBuf(3))
+            mudtCalcTh.fSigma = CSng(sBuf(0))
+            mudtCalcTh.nLineRange = CInt(sBuf(1))
+            mudtCalcTh.fMinThresh = CSng(sBuf(2))
+            mudtCalcTh.fMagnification = CSng(sBuf(3))
             ' Files from 1003 to 1009 have only four fields. The fifth field falls back to the
             ' new-recipe default.
             If 1010 <= nVersion Then
-                mudtCaclTh.fMinRateOfMinTh = CSng(sBuf(4))
+                mudtCalcTh.fMinRateOfMinTh = CSng(sBuf(4))
             Else
-                mudtCaclTh.fMinRateOfMinTh = cMinRateOfMinTh
+                mudtCalcTh.fMinRateOfMinTh = cMinRateOfMinTh
             End If
         End If
         Return bRet
@@ -205,11 +205,11 @@ ED:
 
         sw.WriteLine("=CalcThStatistically=")
         sw.WriteLine("{0},{1},{2},{3},{4}", _
-                     mudtCaclTh.fSigma, _
-                     mudtCaclTh.nLineRange, _
-                     mudtCaclTh.fMinThresh, _
-                     mudtCaclTh.fMagnification, _
-                     mudtCaclTh.fMinRateOfMinTh)
+                     mudtCalcTh.fSigma, _
+                     mudtCalcTh.nLineRange, _
+                     mudtCalcTh.fMinThresh, _
+                     mudtCalcTh.fMagnification, _
+                     mudtCalcTh.fMinRateOfMinTh)
 
         Return bRet
 ED:
@@ -225,7 +225,7 @@ ED:
     End Function
 
     ''' <summary>
-    ''' MemberwiseClone copies the typCaltTh structure by value, so changing the clone's
+    ''' MemberwiseClone copies the typCalcTh structure by value, so changing the clone's
     ''' settings does not change this object.
     ''' </summary>
     Public Shadows Function Clone() As clsCalcThSts
