@@ -637,34 +637,34 @@ ErrorHandler:
         Public Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean
             On Error GoTo ErrorHandler
 
-            Dim nLineWork() As String
+            Dim strLineWork() As String
             Dim nLoopIdx1 As Integer
             Dim i As Integer
 
-            nLineWork = Split(tfp.ReadLine(), ",")
-            nNoOfPtnBlks = CShort(nLineWork(1))
+            strLineWork = Split(tfp.ReadLine(), ",")
+            nNoOfPtnBlks = CShort(strLineWork(1))
             ReDim udtPtnBlk(nNoOfPtnBlks - 1)
             For nLoopIdx1 = 0 To nNoOfPtnBlks - 1
                 With udtPtnBlk(nLoopIdx1)
-                    nLineWork = Split(tfp.ReadLine(), ",")
-                    .nNoOfRept = CInt(nLineWork(1))
-                    nLineWork = Split(tfp.ReadLine(), ",")
-                    .nNoOfPitchs = CInt(nLineWork(1))
+                    strLineWork = Split(tfp.ReadLine(), ",")
+                    .nNoOfRept = CInt(strLineWork(1))
+                    strLineWork = Split(tfp.ReadLine(), ",")
+                    .nNoOfPitchs = CInt(strLineWork(1))
                     ReDim .dPitch(.nNoOfPitchs - 1)
                     ReDim .nLineNoInterval(.nNoOfPitchs - 1)
-                    nLineWork = Split(tfp.ReadLine(), ",")
+                    strLineWork = Split(tfp.ReadLine(), ",")
                     For i = 0 To .nNoOfPitchs - 1
-                        .dPitch(i) = CDbl(nLineWork(i + 1))
+                        .dPitch(i) = CDbl(strLineWork(i + 1))
                     Next i
-                    nLineWork = Split(tfp.ReadLine(), ",")
+                    strLineWork = Split(tfp.ReadLine(), ",")
                     For i = 0 To .nNoOfPitchs - 1
-                        .nLineNoInterval(i) = CInt(nLineWork(i + 1))
+                        .nLineNoInterval(i) = CInt(strLineWork(i + 1))
                     Next i
                 End With
             Next nLoopIdx1
 
-            nLineWork = Split(tfp.ReadLine(), ",")
-            n1stLineNo = CInt(nLineWork(1))
+            strLineWork = Split(tfp.ReadLine(), ",")
+            n1stLineNo = CInt(strLineWork(1))
 
             ' dx and nGlbLineNo are not stored in the text, so they are rebuilt after reading.
             CalcXPos()
@@ -2006,7 +2006,7 @@ ErrorHandler:
         Dim nLoopIdx2 As Integer
         Dim nNoOfPtnDBs As Integer
         Dim clsPtnInfo As clsPatternInfoDB
-        Dim nLineWork() As String
+        Dim strLineWork() As String
 
         ' The base result becomes the return value and is kept on success. The rest of the
         ' section is read even when it is False.
@@ -2016,24 +2016,24 @@ ErrorHandler:
 
         ' Skips the "*Work" header line.
         tfp.ReadLine()
-        nLineWork = Split(tfp.ReadLine(), ",")
+        strLineWork = Split(tfp.ReadLine(), ",")
         ' Set through the property so CellMap is resized and given default names before the
         ' cell lines overwrite it. This takes effect only while mbValid is True.
-        NoOfCells = CInt(nLineWork(1))
-        nLineWork = Split(tfp.ReadLine(), ",")
-        menmKindOfLine = CType(CInt(nLineWork(1)), enuKindOfLine)
-        nLineWork = Split(tfp.ReadLine(), ",")
-        menmExaminingLineDir = CType(CInt(nLineWork(1)), enu1stLineDir)
-        nLineWork = Split(tfp.ReadLine(), ",")
-        menmCrossingLineDir = CType(CInt(nLineWork(1)), enu1stLineDir)
+        NoOfCells = CInt(strLineWork(1))
+        strLineWork = Split(tfp.ReadLine(), ",")
+        menmKindOfLine = CType(CInt(strLineWork(1)), enuKindOfLine)
+        strLineWork = Split(tfp.ReadLine(), ",")
+        menmExaminingLineDir = CType(CInt(strLineWork(1)), enu1stLineDir)
+        strLineWork = Split(tfp.ReadLine(), ",")
+        menmCrossingLineDir = CType(CInt(strLineWork(1)), enu1stLineDir)
 
-        nLineWork = Split(tfp.ReadLine(), ",")
-        nNoOfPtnDBs = CInt(nLineWork(1))
+        strLineWork = Split(tfp.ReadLine(), ",")
+        nNoOfPtnDBs = CInt(strLineWork(1))
 
         For nLoopIdx1 = 0 To nNoOfPtnDBs - 1
-            nLineWork = Split(tfp.ReadLine(), ",")
+            strLineWork = Split(tfp.ReadLine(), ",")
 
-            clsPtnInfo = New clsPatternInfoDB(CInt(nLineWork(1)))
+            clsPtnInfo = New clsPatternInfoDB(CInt(strLineWork(1)))
             Dim nPtnInfoDBIdx As Integer
             ' DBs are inserted at their sorted position, so the file order does not matter. A
             ' duplicate ID is inserted next to the existing one.
@@ -2047,26 +2047,26 @@ ErrorHandler:
             If Not clsPtnInfo.ReadFrom(tfp, nVersion) Then ReadFrom = False
         Next nLoopIdx1
 
-        nLineWork = Split(tfp.ReadLine(), ",")
-        mudtMapInfo.GlassSize.Width = CInt(nLineWork(1))
-        mudtMapInfo.GlassSize.Height = CInt(nLineWork(2))
+        strLineWork = Split(tfp.ReadLine(), ",")
+        mudtMapInfo.GlassSize.Width = CInt(strLineWork(1))
+        mudtMapInfo.GlassSize.Height = CInt(strLineWork(2))
 
-        nLineWork = Split(tfp.ReadLine(), ",")
-        mudtMapInfo.nRows = CShort(nLineWork(1))
-        mudtMapInfo.nColmns = CShort(nLineWork(2))
+        strLineWork = Split(tfp.ReadLine(), ",")
+        mudtMapInfo.nRows = CShort(strLineWork(1))
+        mudtMapInfo.nColmns = CShort(strLineWork(2))
 
         With Me
             For nLoopIdx1 = 0 To mnNoOfCells - 1
                 ' At most 8 fields: the name, last, keeps any comma it holds.
-                nLineWork = Split(tfp.ReadLine(), ",", 8)
+                strLineWork = Split(tfp.ReadLine(), ",", 8)
 
-                .mudtMapInfo.CellMap(nLoopIdx1).rect.X = CInt(nLineWork(1))
-                .mudtMapInfo.CellMap(nLoopIdx1).rect.Y = CInt(nLineWork(2))
-                .mudtMapInfo.CellMap(nLoopIdx1).rect.Width = CInt(nLineWork(3))
-                .mudtMapInfo.CellMap(nLoopIdx1).rect.Height = CInt(nLineWork(4))
-                .mudtMapInfo.CellMap(nLoopIdx1).nRowIdx = CShort(nLineWork(5))
-                .mudtMapInfo.CellMap(nLoopIdx1).nColIdx = CShort(nLineWork(6))
-                .mudtMapInfo.CellMap(nLoopIdx1).strName = nLineWork(7)
+                .mudtMapInfo.CellMap(nLoopIdx1).rect.X = CInt(strLineWork(1))
+                .mudtMapInfo.CellMap(nLoopIdx1).rect.Y = CInt(strLineWork(2))
+                .mudtMapInfo.CellMap(nLoopIdx1).rect.Width = CInt(strLineWork(3))
+                .mudtMapInfo.CellMap(nLoopIdx1).rect.Height = CInt(strLineWork(4))
+                .mudtMapInfo.CellMap(nLoopIdx1).nRowIdx = CShort(strLineWork(5))
+                .mudtMapInfo.CellMap(nLoopIdx1).nColIdx = CShort(strLineWork(6))
+                .mudtMapInfo.CellMap(nLoopIdx1).strName = strLineWork(7)
             Next nLoopIdx1
         End With
 
@@ -2080,10 +2080,10 @@ ErrorHandler:
             Dim fPtnInfoDBID As Single
             nADIdx = 0
             For nLoopIdx1 = 0 To 5
-                nLineWork = Split(tfp.ReadLine(), ",")
+                strLineWork = Split(tfp.ReadLine(), ",")
                 For nLoopIdx2 = 0 To 63
                     ' Each ID is read through Single and then narrowed by CShort.
-                    fPtnInfoDBID = CSng(nLineWork(nLoopIdx2 + 1))
+                    fPtnInfoDBID = CSng(strLineWork(nLoopIdx2 + 1))
                     mnPtnInfoDBID(nADIdx) = CShort(fPtnInfoDBID)
                     nADIdx += 1
                 Next nLoopIdx2
@@ -2094,16 +2094,16 @@ ErrorHandler:
             ' and one row of 3 for cells 20 to 22.
             nADIdx = 0
             For nLoopIdx1 = 0 To (mnNoOfCells \ 10) - 1
-                nLineWork = Split(tfp.ReadLine(), ",")
+                strLineWork = Split(tfp.ReadLine(), ",")
                 For nLoopIdx2 = 0 To 9
-                    mnPtnInfoDBID(nLoopIdx1 * 10 + nLoopIdx2) = CShort(nLineWork(nLoopIdx2))
+                    mnPtnInfoDBID(nLoopIdx1 * 10 + nLoopIdx2) = CShort(strLineWork(nLoopIdx2))
                 Next nLoopIdx2
             Next nLoopIdx1
             If mnNoOfCells \ 10 * 10 < mnNoOfCells Then
-                nLineWork = Split(tfp.ReadLine(), ",")
+                strLineWork = Split(tfp.ReadLine(), ",")
                 nADIdx = 0
                 For nLoopIdx1 = mnNoOfCells \ 10 * 10 To mnNoOfCells - 1
-                    mnPtnInfoDBID(nLoopIdx1) = CShort(nLineWork(nADIdx))
+                    mnPtnInfoDBID(nLoopIdx1) = CShort(strLineWork(nADIdx))
                     nADIdx += 1
                 Next nLoopIdx1
             End If
@@ -2113,8 +2113,8 @@ ErrorHandler:
             Next nLoopIdx1
         End If
 
-        nLineWork = Split(tfp.ReadLine(), ",")
-        mnXLinePtnInfoDBID = CShort(nLineWork(1))
+        strLineWork = Split(tfp.ReadLine(), ",")
+        mnXLinePtnInfoDBID = CShort(strLineWork(1))
 
         Exit Function
 ' After an error, the list and cells hold only what was read so far.
