@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text
 Imports Foundation
 Imports Foundation.clsUtility
 Imports System.Drawing
@@ -392,7 +391,6 @@ ErrorExit:
 
     Friend Overloads Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo ErrorExit
-        Dim strBuf As New StringBuilder()
 
         WriteTo = MyBase.WriteTo(sw)
 

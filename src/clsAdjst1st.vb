@@ -1,6 +1,5 @@
 Option Strict On
 Option Explicit On
-Imports System.Text
 Imports Foundation
 
 <Serializable()> _
@@ -168,7 +167,6 @@ ErrHandler:
         On Error GoTo ErrHandler
         Dim i As Integer
         Dim d As clsAdjstDB
-        Dim sb As New StringBuilder
 
         WriteTo = MyBase.WriteTo(sw)
 

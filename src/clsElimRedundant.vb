@@ -1,7 +1,6 @@
 Option Strict On
 
 Imports System.IO
-Imports System.Text
 Imports Foundation
 
 ''' <summary>
@@ -119,7 +118,6 @@ L0:
     End Function
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo L0
-        Dim oRcpLine As StringBuilder = New StringBuilder()
 
         WriteTo = MyBase.WriteTo(sw)
 

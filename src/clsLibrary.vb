@@ -200,7 +200,6 @@ ED:
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo ED
 
-        Dim sb As New System.Text.StringBuilder
         Dim bRet As Boolean = MyBase.WriteTo(sw)
 
         sw.WriteLine("=CalcThStatistically=")
@@ -345,7 +344,6 @@ ED:
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo ED
 
-        Dim sb As New System.Text.StringBuilder
         Dim bRet As Boolean = MyBase.WriteTo(sw)
 
         sw.WriteLine("=CanNotJdg=")
@@ -506,7 +504,6 @@ ED:
     Friend Overrides Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
         On Error GoTo ED
 
-        Dim sb As New System.Text.StringBuilder
         Dim bRet As Boolean = MyBase.WriteTo(sw)
 
         sw.WriteLine("=CommonDefects=")

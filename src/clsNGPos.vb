@@ -284,7 +284,6 @@ ErrorHandler:
 
         Public Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
             On Error GoTo ErrorHandler
-            Dim sb As New System.Text.StringBuilder
 
             sw.WriteLine("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", _
                          mnSenNo, _
@@ -467,7 +466,6 @@ ErrorHandler:
         Public Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
 
             On Error GoTo ErrorHandler
-            Dim sb As New System.Text.StringBuilder
             sw.WriteLine("{0},{1},{2}", ID, mstrName, mnNoOfDetect)
 
             Return True
@@ -544,7 +542,6 @@ ErrorHandler:
 
         Public Function WriteTo(ByRef sw As System.IO.StreamWriter) As Boolean
             On Error GoTo ErrorHandler
-            Dim sb As New System.Text.StringBuilder
             sw.WriteLine("{0},{1}", mnBgnLine, mnEndLine)
             Return True
 ErrorHandler:

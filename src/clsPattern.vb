@@ -1,5 +1,4 @@
 Imports Foundation.clsUtility
-Imports System.Text
 Imports Foundation.clsMyMsgBox
 Imports Foundation.clsMyClassBase
 Imports Foundation.clsMyClassBase.enumLogLevel

@@ -98,8 +98,6 @@ Catch_:
 
         On Error GoTo Catch_
 
-        Dim strLine As New System.Text.StringBuilder
-
         WriteTo = MyBase.WriteTo(sw)
 
         ' The data line is "SenUsage,<n>", with n the enum's integer value, which ReadFrom takes

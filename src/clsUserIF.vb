@@ -167,8 +167,6 @@ Catch_:
 
         On Error GoTo Catch_
 
-        Dim strLine As New System.Text.StringBuilder
-
         WriteTo = MyBase.WriteTo(sw)
 
         ' With the defaults the data line reads "-110,1600,-110,1600,-110,1600".
