@@ -537,9 +537,8 @@ Partial Public Class clsPtnMatching
             If mfSignal IsNot Nothing Then
                 sw.WriteLine("SignalLen,{0}", mfSignal.Length)
                 nPos = 0
-                ' Full rows hold cItems samples each, the count the row count divides by;
-                ' the rest goes on a last, shorter row. Example with 100 per
-                ' row: 250 samples give two full rows and one of 50.
+                ' Full rows hold cItems samples each; the rest goes on a last, shorter row.
+                ' Example with 100 per row: 250 samples give two full rows and one of 50.
                 For nIdx = 0 To mfSignal.Length \ cItems - 1
                     sb.Clear()
                     For nIdxItems = 0 To cItems - 1
