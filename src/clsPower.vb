@@ -142,7 +142,7 @@ error_proc:
     ''' データの読込
     ''' </summary>
     ''' <param name="tfp">StringReader</param>
-    ''' <param name="nVersion">í`á@å`ÄÇOÇÃÉoÅ[ÉWÉáÉìî‘çÜ</param>
+    ''' <param name="nVersion">データのバージョン</param>
     ''' <returns>True=OK, False=NG</returns>
     Friend Overrides Function ReadFrom(ByRef tfp As IO.StringReader, ByVal nVersion As Integer) As Boolean
         On Error GoTo error_proc

@@ -153,7 +153,7 @@ Partial Public Class clsPtnMatching
 
         Default ReadOnly Property IndexFromCenter(ByVal nSP As Integer) As Integer
             Get
-                'ÆgÇÃíÜêSÇ©ÇÁÇÃofsetÇÉZÉìÉTêîÇ…Ç∑ÇÈé¿ëïä÷êî
+                ' The offset from the wave's centre, in samples of pitch nSP
                 IndexFromCenter = CInt(Math.Round((CSng(mnOffset) - CSng(UBound(mfSignal)) / 2.0 * CSng(nSP)) / CSng(nSP), MidpointRounding.AwayFromZero))
             End Get
         End Property
@@ -352,7 +352,7 @@ Partial Public Class clsPtnMatching
             MyBase.New()
             Clear()
         End Sub
-        'ÉRÉìÉXÉgÉâÉNÉ^ågé†
+        'Constructor
         Public Sub New( _
             ByVal bUsed As Boolean, _
             ByRef strName As String, _
