@@ -251,7 +251,6 @@ Partial Public Class clsScan
                                 ' its type.
                                 If nIdx = lELFNo Then
                                     ' lRet already holds the index of the current scan.
-                                    lRet = lRet
                                     Exit For
                                 Else
                                     lELFNo += 1
