@@ -993,8 +993,8 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         For nADCh = 0 To UBound(mudtJdgDB)
-            ' nScanNo and nChannelNo receive output from the check but are not used afterwards. nADCh never
-            ' goes above 383, so CShort cannot overflow.
+            ' nScanNo and nChannelNo receive output from the check but are not used afterwards.
+            ' nADCh never goes above 383, so CShort cannot overflow.
             If objScan.CheckIfScanSen(CShort(nADCh), nScanNo, nChannelNo) = False Then
                 'This ADCh is not used at least in the
                 'scan pattern. Obviously, this should not be used
